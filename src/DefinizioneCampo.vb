@@ -1091,7 +1091,7 @@ Public Class DefinizioneCampo
 
                   If dtDefinizioniCampo_Tabella.ContainsKey(CodiceTemporaneo) = False Then
                      TabellaTemporanea = New DataTable
-                     GestioneCatalogoStruttura.GeneraCampiStandard(TabellaTemporanea, gridCampo_Tabella_colTipo.Value.ToString)
+                     GestioneCatalogoStruttura.GeneraCampiStandard(TabellaTemporanea, drTemp.Item("Tipo").ToString)
                      TabellaTemporanea.TableName = CodiceTemporaneo
                      dtDefinizioniCampo_Tabella.Add(CodiceTemporaneo, TabellaTemporanea)
                   End If

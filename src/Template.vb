@@ -94,7 +94,7 @@ Public Class Template
                 If Not scelta.ToUpper.Contains("DEFINIZIONECAMPI") Then
                     ' Strips folder and extension from the full path, so "...\Fattura.docx"
                     ' becomes "Fattura".
-                    scelta = scelta.Substring(scelta.LastIndexOf("\") + 1)
+                    scelta = scelta.Substring(scelta.LastIndexOf(Path.DirectorySeparatorChar) + 1)
                     scelta = scelta.Substring(0, scelta.LastIndexOf("."))
                     .Items.Add(scelta)
                 End If

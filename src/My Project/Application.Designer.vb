@@ -1,0 +1,31 @@
+Namespace My
+
+   ''' <summary>
+   ''' The start of the program: Configura on the data folder named by the COLLEZIONI_DATI
+   ''' environment variable, by default the folder Dati beside the program, created when missing.
+   ''' The argument --ricerca starts with the catalogue search.
+   ''' </summary>
+   Partial Friend Class MyApplication
+
+      <Global.System.Diagnostics.DebuggerStepThrough()>
+      Public Sub New()
+         MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+         Me.IsSingleInstance = False
+         Me.EnableVisualStyles = True
+         Me.SaveMySettingsOnExit = False
+         Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+      End Sub
+
+      Protected Overrides Sub OnCreateMainForm()
+         Dim PercorsoDati As String = Environment.GetEnvironmentVariable("COLLEZIONI_DATI")
+         If String.IsNullOrEmpty(PercorsoDati) Then PercorsoDati = IO.Path.Combine(Global.System.Windows.Forms.Application.StartupPath, "Dati")
+         IO.Directory.CreateDirectory(PercorsoDati)
+         Dim FormConfigura As New Global.Collezioni.Configura
+         FormConfigura.ConfigurazioniSoftware = New Global.Configurazioni.ConfigurazioniSoftware(PercorsoDati)
+         FormConfigura.RicercaDaMenu = Me.CommandLineArgs.Contains("--ricerca")
+         Me.MainForm = FormConfigura
+      End Sub
+
+   End Class
+
+End Namespace
