@@ -17,6 +17,8 @@ Public Class ConfigurazioniSoftware
    Public ReadOnly imlCheck As ImageList = ImmaginiVuote(16, "ON", "OFF")
    Private ReadOnly imlToolbar As ImageList = ImmaginiVuote(32, "HELP", "NUOVO", "CLONA", "SALVA", "ABBANDONA", "TROVA", "ELIMINA", "HOME")
    Private Descrizioni As DataTable
+   ''' <summary>The program's folder, where its descriptions and help pages are.</summary>
+   Private ReadOnly CartellaProgramma As String = IO.Path.GetDirectoryName(GetType(ConfigurazioniSoftware).Assembly.Location)
 
    ''' <summary>
    ''' The folders are created when missing, and the options are read from Opzioni.xml beside the
@@ -113,7 +115,7 @@ Public Class ConfigurazioniSoftware
    Public Function DescrizioniInLingua(ByVal Indice As Integer) As String
       If Descrizioni Is Nothing Then
          Dim dsDescrizioni As New DataSet
-         dsDescrizioni.ReadXml(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Descrizioni.xml"))
+         dsDescrizioni.ReadXml(IO.Path.Combine(CartellaProgramma, "Descrizioni.xml"))
          Descrizioni = dsDescrizioni.Tables(0)
       End If
       Dim Righe() As DataRow = Descrizioni.Select("Indice = '" & Indice & "'")
@@ -125,7 +127,7 @@ Public Class ConfigurazioniSoftware
    ''' Opens the program's help page of the topic.
    ''' </summary>
    Public Sub Help_Avvia(ByVal Argomento As String)
-      Help.ShowHelp(Form.ActiveForm, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Help", Argomento & ".html"))
+      Help.ShowHelp(Form.ActiveForm, IO.Path.Combine(CartellaProgramma, "Help", Argomento & ".html"))
    End Sub
 
    ''' <summary>
