@@ -27,6 +27,14 @@ Public Class MyLabel
    Public Sub New(ByVal Stile As Integer)
       Me.New()
    End Sub
+
+   ''' <summary>
+   ''' A label that stops sizing itself keeps the height of a line of text with its border.
+   ''' </summary>
+   Protected Overrides Sub OnAutoSizeChanged(ByVal e As EventArgs)
+      If Not Me.AutoSize Then Me.Height = Me.Font.Height + 6
+      MyBase.OnAutoSizeChanged(e)
+   End Sub
 End Class
 
 ''' <summary>

@@ -8,6 +8,20 @@ Public Class MyForm
    Public Property ConfigurazioniSoftware As ConfigurazioniSoftware
 
    ''' <summary>
+   ''' The screens turn Enter into Tab with SendKeys. Under Mono that Tab reaches the form's keys
+   ''' instead of moving the focus (a typed Tab never gets here), so the next input takes the focus;
+   ''' inside a grid Tab stays the grid's.
+   ''' </summary>
+   Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
+      MyBase.OnKeyDown(e)
+      Dim Oggetto As Control = Me.ActiveControl
+      Do While Oggetto IsNot Nothing AndAlso Not TypeOf Oggetto Is DataGridView
+         Oggetto = Oggetto.Parent
+      Loop
+      If e.KeyCode = Keys.Tab AndAlso Oggetto Is Nothing Then Me.SelectNextControl(Me.ActiveControl, Not e.Shift, True, True, True)
+   End Sub
+
+   ''' <summary>
    ''' Centres the form in the working area of the monitor the user is on; a form taller than the
    ''' area starts at its top.
    ''' </summary>

@@ -352,11 +352,16 @@ Namespace C1.Win.C1TrueDBGrid
       Public ReadOnly Property HScrollBar As ScrollBar
       Public ReadOnly Property VScrollBar As ScrollBar
 
+      ' The row the user added last, while it may still be empty.
+      Private RigaAggiunta As DataRow
       ' True once SetDataBinding has made the grid columns.
       Friend Legata As Boolean
       ' True while code, not the user, writes a cell.
       Friend ScritturaDaCodice As Boolean
       Private InCommitImmediato As Boolean
+      ' The cell and value of the last BeforeColUpdate in this edit: under Mono a check cell
+      ' committed at the click is committed again, unchanged, when the edit ends.
+      Private UltimoAggiornamento As Tuple(Of Integer, Integer, Object)
 
       Public Sub New()
          Columns = New C1DataColumnCollection(Me)
@@ -364,6 +369,7 @@ Namespace C1.Win.C1TrueDBGrid
          HScrollBar = New ScrollBar(Me)
          VScrollBar = New ScrollBar(Me)
          MyBase.AutoGenerateColumns = False
+         MyBase.AllowUserToAddRows = False
       End Sub
 
       Friend ReadOnly Property ColonneGriglia As DataGridViewColumnCollection
@@ -372,14 +378,13 @@ Namespace C1.Win.C1TrueDBGrid
          End Get
       End Property
 
+      ''' <summary>
+      ''' Lets the user add rows: Down or Enter on the last row, or a click below the rows, adds an
+      ''' empty row to the data source and makes it current; left empty, it is taken away again.
+      ''' The DataGridView's own row for new records is not used: under Mono, entering it on a
+      ''' bound grid throws or overflows the stack.
+      ''' </summary>
       Public Property AllowAddNew As Boolean
-         Get
-            Return MyBase.AllowUserToAddRows
-         End Get
-         Set(ByVal value As Boolean)
-            MyBase.AllowUserToAddRows = value
-         End Set
-      End Property
 
       Public Property AllowDelete As Boolean
          Get
@@ -423,13 +428,11 @@ Namespace C1.Win.C1TrueDBGrid
       End Property
 
       ''' <summary>
-      ''' Number of data rows, without the row for a new record.
+      ''' Number of data rows (the grid has no row for a new record, see AllowAddNew).
       ''' </summary>
       Public Shadows ReadOnly Property RowCount As Integer
          Get
-            Dim Totale As Integer = MyBase.Rows.Count
-            If Totale > 0 AndAlso MyBase.Rows(Totale - 1).IsNewRow Then Totale -= 1
-            Return Totale
+            Return MyBase.Rows.Count
          End Get
       End Property
 
@@ -460,11 +463,107 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       ''' <summary>
+      ''' Adds an empty row to the bound view and makes it current. Nothing is added while the row
+      ''' added before is still empty.
+      ''' </summary>
+      Private Function AggiungiRiga() As Boolean
+         If Not AllowAddNew Then Return False
+         Dim Vista As DataView = TryCast(MyBase.DataSource, DataView)
+         If Vista Is Nothing AndAlso TypeOf MyBase.DataSource Is DataTable Then Vista = DirectCast(MyBase.DataSource, DataTable).DefaultView
+         If Vista Is Nothing Then Return False
+         UpdateData()
+         If RigaAggiunta IsNot Nothing AndAlso RigaAggiunta.RowState <> DataRowState.Detached AndAlso RigaVuota(RigaAggiunta) Then
+            SelezionaRiga(RigaAggiunta)
+            Return True
+         End If
+         ' The row goes straight into the table, and the grid is then rebuilt from the view: under
+         ' Mono the grid puts a row the view adds at the end, whatever its place in the view.
+         RigaAggiunta = Vista.Table.NewRow()
+         Vista.Table.Rows.Add(RigaAggiunta)
+         DirectCast(MyBase.BindingContext(MyBase.DataSource, MyBase.DataMember), CurrencyManager).Refresh()
+         SelezionaRiga(RigaAggiunta)
+         Return True
+      End Function
+
+      Private Shared Function RigaVuota(ByVal Riga As DataRow) As Boolean
+         For Each Valore As Object In Riga.ItemArray
+            If Valore IsNot DBNull.Value Then Return False
+         Next
+         Return True
+      End Function
+
+      Private Function RigaCorrente() As DataRow
+         If MyBase.CurrentCell Is Nothing Then Return Nothing
+         Dim Elemento As DataRowView = TryCast(MyBase.Rows(MyBase.CurrentCell.RowIndex).DataBoundItem, DataRowView)
+         Return If(Elemento Is Nothing, Nothing, Elemento.Row)
+      End Function
+
+      Private Sub SelezionaRiga(ByVal Riga As DataRow)
+         For Indice As Integer = 0 To MyBase.Rows.Count - 1
+            Dim Elemento As DataRowView = TryCast(MyBase.Rows(Indice).DataBoundItem, DataRowView)
+            If Elemento IsNot Nothing AndAlso Elemento.Row Is Riga Then
+               Row = Indice
+               Exit Sub
+            End If
+         Next
+      End Sub
+
+      ''' <summary>
+      ''' Once the user has left the row he added, drops it if it is still empty and keeps the row
+      ''' he went to current.
+      ''' </summary>
+      Private Sub ControllaRigaAggiunta()
+         If RigaAggiunta Is Nothing Then Exit Sub
+         Dim Corrente As DataRow = RigaCorrente()
+         If Corrente Is RigaAggiunta AndAlso (MyBase.ContainsFocus OrElse MyBase.IsCurrentCellInEditMode) Then Exit Sub
+         Dim Riga As DataRow = RigaAggiunta
+         RigaAggiunta = Nothing
+         If Riga.RowState = DataRowState.Detached OrElse Not RigaVuota(Riga) Then Exit Sub
+         If Riga.HasVersion(DataRowVersion.Proposed) Then Riga.CancelEdit()
+         Riga.Delete()
+         If Riga.RowState = DataRowState.Deleted Then Riga.AcceptChanges()
+         If Corrente IsNot Nothing AndAlso Corrente IsNot Riga Then SelezionaRiga(Corrente)
+      End Sub
+
+      Private Sub RichiediControlloRigaAggiunta()
+         If RigaAggiunta IsNot Nothing AndAlso MyBase.IsHandleCreated Then MyBase.BeginInvoke(New MethodInvoker(AddressOf ControllaRigaAggiunta))
+      End Sub
+
+      Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
+         If (e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter) AndAlso e.Modifiers = Keys.None AndAlso Row >= RowCount - 1 AndAlso AggiungiRiga() Then Return True
+         Return MyBase.ProcessDataGridViewKey(e)
+      End Function
+
+      Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+         If (keyData = Keys.Down OrElse keyData = Keys.Enter) AndAlso Row >= RowCount - 1 AndAlso AggiungiRiga() Then Return True
+         Return MyBase.ProcessDialogKey(keyData)
+      End Function
+
+      Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+         If e.Button = MouseButtons.Left AndAlso MyBase.HitTest(e.X, e.Y).Type = DataGridViewHitTestType.None Then
+            Dim Ultima As Rectangle = If(RowCount > 0, MyBase.GetRowDisplayRectangle(RowCount - 1, False), Rectangle.Empty)
+            If (RowCount = 0 OrElse (Ultima.Height > 0 AndAlso e.Y >= Ultima.Bottom)) AndAlso AggiungiRiga() Then Exit Sub
+         End If
+         MyBase.OnMouseDown(e)
+      End Sub
+
+      Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+         MyBase.OnCurrentCellChanged(e)
+         If RigaAggiunta IsNot Nothing AndAlso RigaCorrente() IsNot RigaAggiunta Then RichiediControlloRigaAggiunta()
+      End Sub
+
+      Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+         MyBase.OnLeave(e)
+         RichiediControlloRigaAggiunta()
+      End Sub
+
+      ''' <summary>
       ''' Binds the grid to a DataView or DataTable and makes one grid column for each column of
       ''' Columns, in order, from the settings of its display column.
       ''' </summary>
       Public Sub SetDataBinding(ByVal DataSource As Object, ByVal DataMember As String, ByVal HoldFields As Boolean)
          MyBase.DataSource = Nothing
+         RigaAggiunta = Nothing
          MyBase.Columns.Clear()
          MyBase.AutoGenerateColumns = False
          For Each Colonna As C1DataColumn In Columns
@@ -491,6 +590,7 @@ Namespace C1.Win.C1TrueDBGrid
             Next
             Dim Combo As New DataGridViewComboBoxColumn
             With Combo
+               .CellTemplate = New CellaCombo
                .DataSource = Scelte
                .DisplayMember = "DisplayValue"
                .ValueMember = "Value"
@@ -541,25 +641,39 @@ Namespace C1.Win.C1TrueDBGrid
       End Function
 
       ''' <summary>
-      ''' A change of a combo or check cell is committed at once; a check cell then raises
-      ''' ButtonClick.
+      ''' A change of a combo or check cell is committed at once.
       ''' </summary>
       Protected Overrides Sub OnCurrentCellDirtyStateChanged(ByVal e As EventArgs)
          MyBase.OnCurrentCellDirtyStateChanged(e)
          If InCommitImmediato OrElse Not MyBase.IsCurrentCellDirty Then Exit Sub
          Dim Cella As DataGridViewCell = MyBase.CurrentCell
-         If TypeOf Cella Is DataGridViewComboBoxCell OrElse TypeOf Cella Is DataGridViewCheckBoxCell Then
-            InCommitImmediato = True
-            Try
-               MyBase.CommitEdit(DataGridViewDataErrorContexts.Commit)
-            Finally
-               InCommitImmediato = False
-            End Try
-            Dim Colonna As C1DataColumn = ColonnaDi(Cella.ColumnIndex)
-            If TypeOf Cella Is DataGridViewCheckBoxCell AndAlso Colonna IsNot Nothing Then
-               RaiseEvent ButtonClick(Me, New ColEventArgs(Colonna.Visualizzazione, Cella.ColumnIndex))
-            End If
+         If TypeOf Cella Is DataGridViewComboBoxCell OrElse TypeOf Cella Is DataGridViewCheckBoxCell Then CommitImmediato()
+      End Sub
+
+      ''' <summary>
+      ''' Under Mono no edit marks the cell dirty: the choice the user picks in the combo that
+      ''' edits a cell is committed here.
+      ''' </summary>
+      Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)
+         MyBase.OnEditingControlShowing(e)
+         Dim Combo As ComboBox = TryCast(e.Control, ComboBox)
+         If Combo IsNot Nothing Then
+            RemoveHandler Combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
+            AddHandler Combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
          End If
+      End Sub
+
+      Private Sub Combo_SelectionChangeCommitted(ByVal sender As Object, ByVal e As EventArgs)
+         If MyBase.IsCurrentCellInEditMode AndAlso Not InCommitImmediato Then CommitImmediato()
+      End Sub
+
+      Private Sub CommitImmediato()
+         InCommitImmediato = True
+         Try
+            MyBase.CommitEdit(DataGridViewDataErrorContexts.Commit)
+         Finally
+            InCommitImmediato = False
+         End Try
       End Sub
 
       ''' <summary>
@@ -570,19 +684,60 @@ Namespace C1.Win.C1TrueDBGrid
          MyBase.OnCellValueChanged(e)
          If ScritturaDaCodice OrElse Not MyBase.IsCurrentCellInEditMode OrElse e.RowIndex < 0 Then Exit Sub
          Dim Colonna As C1DataColumn = ColonnaDi(e.ColumnIndex)
-         If Colonna IsNot Nothing Then
-            RaiseEvent BeforeColUpdate(Me, New BeforeColUpdateEventArgs(Colonna.Visualizzazione, e.ColumnIndex))
+         If Colonna Is Nothing Then Exit Sub
+         Dim Aggiornamento As New Tuple(Of Integer, Integer, Object)(e.RowIndex, e.ColumnIndex, MyBase.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
+         If Aggiornamento.Equals(UltimoAggiornamento) Then Exit Sub
+         UltimoAggiornamento = Aggiornamento
+         RaiseEvent BeforeColUpdate(Me, New BeforeColUpdateEventArgs(Colonna.Visualizzazione, e.ColumnIndex))
+      End Sub
+
+      Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
+         MyBase.OnCellBeginEdit(e)
+         UltimoAggiornamento = Nothing
+      End Sub
+
+      ''' <summary>
+      ''' A click on a button raises ButtonClick; so does a click on a check box, once its value
+      ''' has flipped and been committed (under Mono the flip does not mark the cell dirty).
+      ''' </summary>
+      Protected Overrides Sub OnCellContentClick(ByVal e As DataGridViewCellEventArgs)
+         MyBase.OnCellContentClick(e)
+         If e.RowIndex < 0 Then Exit Sub
+         Dim Colonna As C1DataColumn = ColonnaDi(e.ColumnIndex)
+         If Colonna Is Nothing Then Exit Sub
+         If TypeOf MyBase.Columns(e.ColumnIndex) Is DataGridViewCheckBoxColumn Then
+            If MyBase.IsCurrentCellInEditMode Then CommitImmediato()
+         ElseIf Not TypeOf MyBase.Columns(e.ColumnIndex) Is DataGridViewButtonColumn Then
+            Exit Sub
+         End If
+         RaiseEvent ButtonClick(Me, New ColEventArgs(Colonna.Visualizzazione, e.ColumnIndex))
+      End Sub
+
+      ''' <summary>
+      ''' A combo cell shows the DisplayValue of the choice whose Value it holds. The combo column
+      ''' knows the pairs, but under Mono it shows the stored value and stores the shown text.
+      ''' </summary>
+      Protected Overrides Sub OnCellFormatting(ByVal e As DataGridViewCellFormattingEventArgs)
+         MyBase.OnCellFormatting(e)
+         Dim Scelta As ValueItem = SceltaCombo(e.ColumnIndex, e.Value, False)
+         If Scelta IsNot Nothing Then
+            e.Value = If(Scelta.DisplayValue, String.Empty).ToString
+            e.FormattingApplied = True
          End If
       End Sub
 
-      Protected Overrides Sub OnCellClick(ByVal e As DataGridViewCellEventArgs)
-         MyBase.OnCellClick(e)
-         If e.RowIndex < 0 Then Exit Sub
-         Dim Colonna As C1DataColumn = ColonnaDi(e.ColumnIndex)
-         If Colonna IsNot Nothing AndAlso TypeOf MyBase.Columns(e.ColumnIndex) Is DataGridViewButtonColumn Then
-            RaiseEvent ButtonClick(Me, New ColEventArgs(Colonna.Visualizzazione, e.ColumnIndex))
-         End If
-      End Sub
+      Friend Function SceltaCombo(ByVal Indice As Integer, ByVal Valore As Object, ByVal PerDescrizione As Boolean) As ValueItem
+         Dim Colonna As C1DataColumn = ColonnaDi(Indice)
+         If Colonna Is Nothing OrElse Valore Is Nothing OrElse Valore Is DBNull.Value Then Return Nothing
+         If Not TypeOf MyBase.Columns(Indice) Is DataGridViewComboBoxColumn Then Return Nothing
+         With Colonna.ValueItems.Values
+            For Posizione As Integer = 0 To .Count - 1
+               Dim Confronto As Object = If(PerDescrizione, .Item(Posizione).DisplayValue, .Item(Posizione).Value)
+               If Confronto IsNot Nothing AndAlso Confronto.ToString = Valore.ToString Then Return .Item(Posizione)
+            Next
+         End With
+         Return Nothing
+      End Function
 
       ''' <summary>
       ''' Paints the ForegroundImage of a button column centred in its buttons.
@@ -600,6 +755,23 @@ Namespace C1.Win.C1TrueDBGrid
          e.Graphics.DrawImage(Immagine, e.CellBounds.X + (e.CellBounds.Width - Larghezza) \ 2, e.CellBounds.Y + (e.CellBounds.Height - Altezza) \ 2, Larghezza, Altezza)
          e.Handled = True
       End Sub
+   End Class
+
+   ''' <summary>
+   ''' Combo cell that stores the Value of the choice whose DisplayValue was picked: under Mono the
+   ''' combo column stores the shown text.
+   ''' </summary>
+   Friend Class CellaCombo
+      Inherits DataGridViewComboBoxCell
+
+      Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, ByVal formattedValueTypeConverter As System.ComponentModel.TypeConverter, ByVal valueTypeConverter As System.ComponentModel.TypeConverter) As Object
+         Dim Griglia As C1TrueDBGrid = TryCast(Me.DataGridView, C1TrueDBGrid)
+         If Griglia IsNot Nothing Then
+            Dim Scelta As ValueItem = Griglia.SceltaCombo(Me.ColumnIndex, formattedValue, True)
+            If Scelta IsNot Nothing Then Return Scelta.Value
+         End If
+         Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+      End Function
    End Class
 
 End Namespace

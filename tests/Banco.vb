@@ -44,22 +44,72 @@ Public Class Banco
       Return Schermo
    End Function
 
-   ''' <summary>Lets the screens run until every answer is used (or 10 s pass), then a little more.</summary>
+   ''' <summary>
+   ''' Lets the screens run until every answer is used (or 10 s pass), then a little more; an answer
+   ''' that failed is thrown here.
+   ''' </summary>
    Public Sub Attendi()
       Dim Limite As Date = Now.AddSeconds(10)
-      Do While Risposte.Count > 0 AndAlso Now < Limite
+      Do While Prossima() IsNot Nothing AndAlso Now < Limite
          Application.DoEvents()
          Threading.Thread.Sleep(5)
       Loop
       For Giro As Integer = 1 To 5
          Application.DoEvents()
       Next
+      If Errore IsNot Nothing Then
+         Dim Fallita As Exception = Errore
+         Errore = Nothing
+         Throw New InvalidOperationException("An answer to a dialog failed: " & Fallita.Message, Fallita)
+      End If
    End Sub
 
+   ''' <summary>The answers acting now: an answer may click in its dialog, or open another one that a later answer takes.</summary>
+   Private ReadOnly InCorso As New List(Of Func(Of Form, Boolean))
+   ''' <summary>The failure of an answer; its dialog is closed and the failure is thrown by Attendi.</summary>
+   Private Errore As Exception
+   Private Inatteso As Form
+   Private Dal As Date
+
+   ''' <summary>The first answer not already acting.</summary>
+   Private Function Prossima() As Func(Of Form, Boolean)
+      Return Risposte.FirstOrDefault(Function(r) Not InCorso.Contains(r))
+   End Function
+
    Private Sub Orologio_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Orologio.Tick
-      If Risposte.Count = 0 Then Exit Sub
+      Dim Risposta As Func(Of Form, Boolean) = Prossima()
       Dim Dialogo As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Visible AndAlso f IsNot Schermo)
-      If Dialogo IsNot Nothing AndAlso Risposte.Peek()(Dialogo) Then Risposte.Dequeue()
+      If Dialogo Is Nothing OrElse Dialogo IsNot Inatteso Then Inatteso = Dialogo : Dal = Now
+      If Dialogo Is Nothing Then Exit Sub
+      If Risposta Is Nothing Then
+         Rifiuta(Dialogo)
+         Exit Sub
+      End If
+      InCorso.Add(Risposta)
+      Dim Usata As Boolean
+      Try
+         Usata = Risposta(Dialogo)
+      Catch Eccezione As Exception
+         If Errore Is Nothing Then Errore = Eccezione
+         Usata = True
+         Dialogo.Close()
+      Finally
+         InCorso.Remove(Risposta)
+      End Try
+      If Not Usata Then Rifiuta(Dialogo)
+      If Usata Then
+         Dim Resto As List(Of Func(Of Form, Boolean)) = Risposte.Where(Function(r) r IsNot Risposta).ToList
+         Risposte.Clear()
+         Resto.ForEach(AddressOf Risposte.Enqueue)
+      End If
+   End Sub
+
+   ''' <summary>A dialog that no answer takes for 3 s fails the test instead of waiting forever.</summary>
+   Private Sub Rifiuta(ByVal Dialogo As Form)
+      If InCorso.Count = 0 AndAlso Now > Dal.AddSeconds(3) Then
+         If Errore Is Nothing Then Errore = New InvalidOperationException("Dialog with no answer: " & Dialogo.Text)
+         Dialogo.Close()
+      End If
    End Sub
 
    ''' <summary>Answers a message box with the button of that text (Yes, No, OK).</summary>
@@ -113,6 +163,24 @@ Public Class Banco
       Attendi()
    End Sub
 
+   ''' <summary>Clicks the button cell of a grid row (settings, delete) and lets it run.</summary>
+   Public Sub Pulsante(ByVal Griglia As MyDataGrid, ByVal Riga As Integer, ByVal Colonna As C1.Win.C1TrueDBGrid.C1DataColumn)
+      Dim Vista As DataGridView = Griglia
+      Dim Indice As Integer = Griglia.Columns.Cast(Of C1.Win.C1TrueDBGrid.C1DataColumn).ToList.IndexOf(Colonna)
+      Vista.CurrentCell = Vista.Rows(Riga).Cells(Indice)
+      Chiama(Griglia, "OnCellContentClick", New DataGridViewCellEventArgs(Indice, Riga))
+      Attendi()
+   End Sub
+
+   ''' <summary>Clicks the check box of a grid row, turning it on or off, and lets it run.</summary>
+   Public Shared Sub Spunta(ByVal Griglia As MyDataGrid, ByVal Riga As Integer, ByVal Colonna As C1.Win.C1TrueDBGrid.C1DataColumn)
+      Dim Vista As DataGridView = Griglia
+      Dim Indice As Integer = Griglia.Columns.Cast(Of C1.Win.C1TrueDBGrid.C1DataColumn).ToList.IndexOf(Colonna)
+      Vista.CurrentCell = Vista.Rows(Riga).Cells(Indice)
+      Chiama(Griglia, "OnCellContentClick", New DataGridViewCellEventArgs(Indice, Riga))
+      Application.DoEvents()
+   End Sub
+
    ''' <summary>Types a value into a grid cell (for a list column, the displayed text) and commits it.</summary>
    Public Shared Sub Cella(ByVal Griglia As MyDataGrid, ByVal Riga As Integer, ByVal Colonna As C1.Win.C1TrueDBGrid.C1DataColumn, ByVal Valore As String)
       Dim Vista As DataGridView = Griglia
@@ -128,6 +196,14 @@ Public Class Banco
       Vista.EndEdit()
       Application.DoEvents()
    End Sub
+
+   ''' <summary>Answers Mono's file dialog: types the file name and presses Open.</summary>
+   Public Shared Function ScegliFile(ByVal Dialogo As Form, ByVal NomeFile As String) As Boolean
+      If Dialogo.GetType.Name <> "DialogForm" Then Return False
+      Dialogo.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = NomeFile
+      Dialogo.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+      Return True
+   End Function
 
    Public Sub Dispose() Implements IDisposable.Dispose
       Orologio.Stop()

@@ -115,7 +115,10 @@ Namespace Ricerca
             dvCollezioni = New DataView(dtCollezioni, String.Empty, "Catalogo", DataViewRowState.CurrentRows)
             gridCollezioni.SetDataBinding(dvCollezioni, String.Empty, True)
 
-            btnNuovo.IndiceDescrizione = 952 'Nuovo catalogo
+            With btnNuovo
+                .IndiceDescrizione = 952 'Nuovo catalogo
+                .AutoSize = True
+            End With
             Me.Controls.Add(btnNuovo)
 
             btnAnnulla.IndiceDescrizione = 9
