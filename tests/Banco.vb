@@ -78,7 +78,7 @@ Public Class Banco
 
    Private Sub Orologio_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Orologio.Tick
       Dim Risposta As Func(Of Form, Boolean) = Prossima()
-      Dim Dialogo As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Visible AndAlso f IsNot Schermo)
+      Dim Dialogo As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Visible AndAlso f.Enabled AndAlso f IsNot Schermo)
       If Dialogo Is Nothing OrElse Dialogo IsNot Inatteso Then Inatteso = Dialogo : Dal = Now
       If Dialogo Is Nothing Then Exit Sub
       If Risposta Is Nothing Then
