@@ -19,7 +19,7 @@ for t in $tests; do
   # A window manager makes the screens active windows, as on a desktop (SendKeys needs one).
   timeout 120 xvfb-run -a -s "-screen 0 1920x1080x24" sh -c 'matchbox-window-manager -use_titlebar no >/dev/null 2>&1 & exec "$@"' sh \
     mono "$runner" tests/bin/Debug/net48/Collezioni.Tests.dll -method "Collezioni.Tests.$t" -noshadow -noappdomain -nologo -xml "$results" \
-    2>&1 | grep -v -e 'Discover\|Starting:\|Finished:\|TEST EXECUTION SUMMARY\|Total: 1,\|X locale\|X connection\|XIO\|after [0-9]* requests'
+    2>&1 | grep -v -e 'Discover\|Starting:\|Finished:\|TEST EXECUTION SUMMARY\|  Total: [0-9]*, Errors\|X locale\|X connection\|XIO\|after [0-9]* requests'
   p=$(sed -n 's/.*<assembly [^>]*passed="\([0-9]*\)".*/\1/p' "$results" 2>/dev/null | head -1)
   f=$(sed -n 's/.*<assembly [^>]*failed="\([0-9]*\)".*/\1/p' "$results" 2>/dev/null | head -1)
   if [ -z "$p" ]; then echo "    $t [FAIL] did not finish"; f=1; p=0; fi
