@@ -1455,9 +1455,10 @@ Public Class Configura
                 FunzioniFiles.File.Delete(ConfigurazioniSoftware.PercorsoFilesDB & txtCatalogo.Text.Trim & ".xml")
                 FunzioniFiles.File.Delete(ConfigurazioniSoftware.PercorsoFilesDB & txtCatalogo.Text.Trim & " DefinizioneCampi.xml")
                 ' For the only catalogue, the whole list file is deleted instead of saving an
-                ' empty list. Otherwise RowCatalogo must be a row of dtArchivio for Remove.
+                ' empty list. Either way RowCatalogo must be a row of dtArchivio for Remove.
                 If GestioneCataloghi.dtArchivio.Rows.Count = 1 Then
                     FunzioniFiles.File.Delete(ConfigurazioniSoftware.PercorsoFilesDB & "Cataloghi.xml")
+                    GestioneCataloghi.dtArchivio.Rows.Remove(RowCatalogo)
                 Else
                     'Elimina catalogo dalla tabella 'Catalogo'
                     GestioneCataloghi.dtArchivio.Rows.Remove(RowCatalogo)

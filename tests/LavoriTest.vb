@@ -238,6 +238,7 @@ Public Class LavoriTest
          Assert.False(File.Exists(Path.Combine(Prova.Dati, "Monete.xml")))
          Assert.False(File.Exists(Path.Combine(Prova.Dati, "Monete DefinizioneCampi.xml")))
          Assert.False(File.Exists(Path.Combine(Prova.Dati, "Cataloghi.xml")))
+         Assert.Equal(0, DirectCast(Banco.Campo(Schermo, "GestioneCataloghi"), Cataloghi).dtArchivio.Rows.Count)
       End Using
    End Sub
 
