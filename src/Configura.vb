@@ -598,6 +598,7 @@ Public Class Configura
             End With
             ' The definition file is "<name> DefinizioneCampi.xml". If it is not found under the
             ' stored name, the same name with underscores turned into spaces is tried.
+            dsDefinizioni_Old = New DataSet
             If FunzioniFiles.File.TestaEsistenza(ConfigurazioniSoftware.PercorsoFilesDB & txtCatalogo.Text.Trim & " DefinizioneCampi.xml") Then
                 dsDefinizioni_Old.ReadXml(ConfigurazioniSoftware.PercorsoFilesDB & txtCatalogo.Text.Trim & " DefinizioneCampi.xml")
             Else
@@ -1419,7 +1420,10 @@ Public Class Configura
                     Else
                         MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.CHIUDI_CARTELLA_DB), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
-                    ' The unsaved-changes flag is cleared only when SalvataggioDati succeeded.
+                    ' The snapshot follows the saved structure, so the next save compares
+                    ' against it. The unsaved-changes flag is cleared only when SalvataggioDati
+                    ' succeeded.
+                    AggiornaGrid()
                     bModifica = False
                 End If
 

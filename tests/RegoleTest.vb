@@ -488,4 +488,21 @@ Public Class RegoleTest
       Return Leggi(Path.Combine(Prova.Dati, Nome, "A001.xml"))
    End Function
 
+   <Fact>
+   Public Sub SalvaDueVolte_IlSecondoConfrontaConLaStrutturaSalvata()
+      Using Prova As New Banco
+         LavoriTest.CreaCatalogo(Prova, "Monete")
+         LavoriTest.ScriviVoce(Prova, "Monete", "A001.xml", "C1", "Aureo")
+         Dim Schermo As Configura = LavoriTest.Apri(Prova, 0)
+         Campo(Schermo, 1, "Anno", "NUMERO")
+         For Volta As Integer = 1 To 2
+            Prova.Rispondi("No")
+            Prova.Rispondi("OK")
+            Prova.Clic(Schermo, "tlbBtnSalva")
+         Next
+         Assert.Equal(5, Prova.Messaggi.Count)
+         Assert.Equal(GetType(Double), LavoriTest.Leggi(Path.Combine(Prova.Dati, "Monete", "A001.xml")).Columns("C2").DataType)
+      End Using
+   End Sub
+
 End Class
