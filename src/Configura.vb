@@ -1480,9 +1480,13 @@ Public Class Configura
                 Me.Cursor = Cursors.Default
             Case "TROVA"
                 ' No cancels the search, as for the other commands. RicercaCatalogo hides the
-                ' form, so it is shown again whatever the outcome.
+                ' form, so it is shown again whatever the outcome. A new catalogue is offered the
+                ' templates, as at start.
                 If bModifica AndAlso MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.In_seguito_alle_modifiche_apportate) & Environment.NewLine & ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Vuoi_salvare_ora), ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.DomandaChiusura), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.No Then Exit Sub
-                If RicercaCatalogo() Then bModifica = False
+                If RicercaCatalogo() Then
+                    bModifica = False
+                    If RowCatalogo Is Nothing Then CaricaModello()
+                End If
                 Me.Visible = True
         End Select
     End Sub
@@ -1692,6 +1696,9 @@ Public Class Configura
                     GestioneCatalogoStruttura.LoadTable(txtCatalogo.Text.Trim, False)
                     txtCatalogo.Enabled = False
                 Else
+                    ' A new catalogue starts from the base structure; the callers then offer the
+                    ' templates over it.
+                    GestioneCatalogoStruttura.LoadTable(String.Empty, False)
                     txtCatalogo.Enabled = True
                     txtCatalogo.Focus()
                 End If

@@ -34,6 +34,15 @@ Public Class DefinizioneCampo
    ''' dialogs opened from the table grid.
    ''' </summary>
    Public dtDefinizioniCampo_Tabella As New Dictionary(Of String, DataTable)
+   ''' <summary>
+   ''' The definitions the settings are read from: in the nested mode the sub-fields' ones just
+   ''' edited, otherwise the catalogue's.
+   ''' </summary>
+   Private ReadOnly Property Definizioni As Dictionary(Of String, DataTable)
+      Get
+         Return If(FormChiamante = "TABELLA_CAMPI", dtDefinizioniCampo_Tabella, GestioneCatalogoStruttura.dtDefinizioniCampo)
+      End Get
+   End Property
    Private bModifica As Boolean
 
    ''' <summary>
@@ -201,9 +210,9 @@ Public Class DefinizioneCampo
                .PosizioneRiga = lblNascondiDigitazione.PosizioneRiga
                .PosizioneColonna = lblNascondiDigitazione.PosizioneColonna + 1
                .DataField = "NoDigit"
-               If GestioneCatalogoStruttura.dtDefinizioniCampo.ContainsKey(CampoCodice) = True Then
-                  If GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Columns.Contains(.DataField) = True Then
-                     .Checked = CBool(GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0).Item(.DataField))
+               If Definizioni.ContainsKey(CampoCodice) = True Then
+                  If Definizioni(CampoCodice).Columns.Contains(.DataField) = True Then
+                     .Checked = CBool(Definizioni(CampoCodice).Rows(0).Item(.DataField))
                   End If
                End If
                panelRow2.Controls.Add(chkNascondiDigitazione)
@@ -253,8 +262,8 @@ Public Class DefinizioneCampo
                .DataField = "ValoreMax"
                .Definisci_Limiti(999999999, 0, 0)
                ' With no stored definition, the box starts at its maximum.
-               If GestioneCatalogoStruttura.dtDefinizioniCampo.ContainsKey(CampoCodice) = True Then
-                  .Text = GestioneCatalogoStruttura.dtDefinizioniCampo.Item(CampoCodice).Rows(0).Item(.DataField).ToString
+               If Definizioni.ContainsKey(CampoCodice) = True Then
+                  .Text = Definizioni.Item(CampoCodice).Rows(0).Item(.DataField).ToString
                Else
                   .Text = .Maximum.ToString
                End If
@@ -333,9 +342,9 @@ Public Class DefinizioneCampo
                .PosizioneRiga = lblNascondiDigitazione.PosizioneRiga
                .PosizioneColonna = lblNascondiDigitazione.PosizioneColonna + 1
                .DataField = "NoDigit"
-               If GestioneCatalogoStruttura.dtDefinizioniCampo.ContainsKey(CampoCodice) = True Then
-                  If GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Columns.Contains(.DataField) = True Then
-                     .Checked = CBool(GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0).Item(.DataField))
+               If Definizioni.ContainsKey(CampoCodice) = True Then
+                  If Definizioni(CampoCodice).Columns.Contains(.DataField) = True Then
+                     .Checked = CBool(Definizioni(CampoCodice).Rows(0).Item(.DataField))
                   End If
                End If
                panelRow2.Controls.Add(chkNascondiDigitazione)
@@ -512,17 +521,17 @@ Public Class DefinizioneCampo
       '*****************************************************
 
       '******** TRASCRIVO IL CONTENUTO DEL CAMPO SELEZIONATO IN UNA DATATABLE LOCALE ********
-      If GestioneCatalogoStruttura.dtDefinizioniCampo.ContainsKey(CampoCodice) = True Then
+      If Definizioni.ContainsKey(CampoCodice) = True Then
          ' Copies the column names, types and values into a separate table, so Cancel leaves the
          ' stored values untouched.
          With dtValoriCombo
             dc = .Columns
-            For Each dctemp As DataColumn In GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Columns
+            For Each dctemp As DataColumn In Definizioni(CampoCodice).Columns
                dc.Add(dctemp.ToString, dctemp.DataType)
             Next
             dc = Nothing
 
-            For Each drTemp As DataRow In GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows
+            For Each drTemp As DataRow In Definizioni(CampoCodice).Rows
                dr = .Rows.Add()
                For x = 0 To .Columns.Count - 1
                   dr.Item(x) = drTemp.Item(x)
@@ -780,14 +789,13 @@ Public Class DefinizioneCampo
          If e.Column.DataColumn Is gridCampo_Tabella_colTipo Then
             Dim CodiceTemporaneo As String = CampoCodice & "T" & gridCampo_Tabella_colCodice.Value.ToString
 
-            ' A definition is created only the first time a type is set. A definition that already
-            ' exists is kept as is when the type changes.
-            If dtDefinizioniCampo_Tabella.ContainsKey(CodiceTemporaneo) = False Then
-               Dim TabellaTemporanea As New DataTable
-               GestioneCatalogoStruttura.GeneraCampiStandard(TabellaTemporanea, gridCampo_Tabella_colTipo.Value.ToString)
-               TabellaTemporanea.TableName = CodiceTemporaneo
-               dtDefinizioniCampo_Tabella.Add(CodiceTemporaneo, TabellaTemporanea)
-            End If
+            ' A type change replaces the definition with the defaults of the new type, as for a
+            ' top-level field, so settings of the old type never reach the save.
+            dtDefinizioniCampo_Tabella.Remove(CodiceTemporaneo)
+            Dim TabellaTemporanea As New DataTable
+            GestioneCatalogoStruttura.GeneraCampiStandard(TabellaTemporanea, gridCampo_Tabella_colTipo.Value.ToString)
+            TabellaTemporanea.TableName = CodiceTemporaneo
+            dtDefinizioniCampo_Tabella.Add(CodiceTemporaneo, TabellaTemporanea)
          End If
       End If
    End Sub
@@ -1022,10 +1030,11 @@ Public Class DefinizioneCampo
 
          Case GestioneCatalogoStruttura.TipoComboDropDown.Codice
             ' Rows added in the grid have no Codice. Each gets its position in the table as code:
-            ' a third row without one gets 3. The counter advances on every row, coded or not.
+            ' a third row without one gets 3. The counter advances on every row, coded or not,
+            ' deleted rows (kept as Deleted after the AcceptChanges of A -> Z) included.
             Dim Codice As Long = 1
             For Each drTemp As DataRow In dtValoriCombo.Rows
-               If drTemp.Item("Codice") Is DBNull.Value Then
+               If drTemp.RowState <> DataRowState.Deleted AndAlso drTemp.Item("Codice") Is DBNull.Value Then
                   drTemp.Item("Codice") = Codice
                End If
                Codice = Codice + 1

@@ -33,12 +33,11 @@ Public Class Banco
    ''' Starts the program's main form as the application framework does, with the data folder
    ''' setting pointing here, and shows it.
    ''' </summary>
-   Public Function Avvia(Optional ByVal Ricerca As Boolean = False) As Configura
+   Public Function Avvia() As Configura
       Environment.SetEnvironmentVariable("COLLEZIONI_DATI", Dati)
       Dim Applicazione As Object = Activator.CreateInstance(GetType(Configura).Assembly.GetType("Collezioni.My.MyApplication"), True)
       Chiama(Applicazione, "OnCreateMainForm")
       Schermo = DirectCast(Applicazione.GetType.GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Applicazione), Configura)
-      Schermo.RicercaDaMenu = Ricerca
       Schermo.Show()
       Attendi()
       Return Schermo
@@ -64,8 +63,8 @@ Public Class Banco
       End If
    End Sub
 
-   ''' <summary>The answers acting now: an answer may click in its dialog, or open another one that a later answer takes.</summary>
-   Private ReadOnly InCorso As New List(Of Func(Of Form, Boolean))
+   ''' <summary>The answers acting now, with their dialogs: an answer may click in its dialog, or open another one that a later answer takes.</summary>
+   Private ReadOnly InCorso As New Dictionary(Of Func(Of Form, Boolean), Form)
    ''' <summary>The failure of an answer; its dialog is closed and the failure is thrown by Attendi.</summary>
    Private Errore As Exception
    Private Inatteso As Form
@@ -73,19 +72,24 @@ Public Class Banco
 
    ''' <summary>The first answer not already acting.</summary>
    Private Function Prossima() As Func(Of Form, Boolean)
-      Return Risposte.FirstOrDefault(Function(r) Not InCorso.Contains(r))
+      Return Risposte.FirstOrDefault(Function(r) Not InCorso.ContainsKey(r))
    End Function
 
    Private Sub Orologio_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Orologio.Tick
       Dim Risposta As Func(Of Form, Boolean) = Prossima()
       Dim Dialogo As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Visible AndAlso f.Enabled AndAlso f IsNot Schermo)
       If Dialogo Is Nothing OrElse Dialogo IsNot Inatteso Then Inatteso = Dialogo : Dal = Now
-      If Dialogo Is Nothing Then Exit Sub
+      If Dialogo Is Nothing OrElse InCorso.ContainsValue(Dialogo) Then Exit Sub
       If Risposta Is Nothing Then
          Rifiuta(Dialogo)
          Exit Sub
       End If
-      InCorso.Add(Risposta)
+      InCorso.Add(Risposta, Dialogo)
+      ' Mono fires no tick while one runs, so the answer runs after it: the dialogs it opens are answered too.
+      Dialogo.BeginInvoke(New MethodInvoker(Sub() Esegui(Risposta, Dialogo)))
+   End Sub
+
+   Private Sub Esegui(ByVal Risposta As Func(Of Form, Boolean), ByVal Dialogo As Form)
       Dim Usata As Boolean
       Try
          Usata = Risposta(Dialogo)

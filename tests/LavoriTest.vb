@@ -33,15 +33,30 @@ Public Class LavoriTest
       Return Schermo
    End Function
 
+   ''' <summary>
+   ''' A start with no catalogue shows the base structure; a start with catalogues on file shows
+   ''' the search, and its new-catalogue choice, with the template choice cancelled, the base again.
+   ''' </summary>
    <Fact>
-   Public Sub Avvio_SenzaCatalogoNeModello_MostraLaStrutturaBaseConIlNomeLibero()
+   Public Sub Avvio_SenzaCataloghiLaStrutturaBase_ConCataloghiLaRicerca()
       Using Prova As New Banco
-         Dim Schermo As Configura = Prova.Avvia()
-         Dim Griglia As MyDataGrid = Banco.Campo(Schermo, "gridCampi")
-         Assert.True(Schermo.Visible)
-         Assert.True(DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Enabled)
-         Assert.Equal(30, Griglia.RowCount)
-         Assert.Equal("Configura catalogo", Schermo.Text)
+         For Each Cataloghi As Boolean In {False, True}
+            Dim Schermo As Configura = Prova.Avvia()
+            Dim Griglia As MyDataGrid = Banco.Campo(Schermo, "gridCampi")
+            Assert.Empty(Prova.Risposte)
+            Assert.True(Schermo.Visible)
+            Assert.True(DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Enabled)
+            Assert.Equal(30, Griglia.RowCount)
+            Assert.Equal("Configura catalogo", Schermo.Text)
+            If Cataloghi Then Exit For
+            DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Text = "Monete"
+            Prova.Rispondi("OK")
+            Prova.Clic(Schermo, "tlbBtnSalva")
+            Schermo.Dispose()
+            ScriviStruttura(Path.Combine(Prova.Dati, "Templates", "Libri"), "Titolo")
+            Prova.Dialogo(Of Ricerca.Collezione)(Sub(Dialogo) Prova.Clic(Dialogo, "btnNuovo"))
+            Prova.Dialogo(Of Template)(Sub(Dialogo) Prova.Clic(Dialogo, "btnAnnulla"))
+         Next
       End Using
    End Sub
 
@@ -61,17 +76,6 @@ Public Class LavoriTest
          Assert.Equal({"", "Libri"}, Scelte.Select(Function(s) If(s.StartsWith("("), "", s)))
          Assert.Equal(30, Griglia.RowCount)
          Assert.Equal("Titolo", DirectCast(Banco.Campo(Schermo, "gridCampi_colNome"), MyDataGridTextColumn).Text)
-      End Using
-   End Sub
-
-   <Fact>
-   Public Sub Modello_AnnullatoAllAvvioConCataloghi_ChiudeLaFinestra()
-      Using Prova As New Banco
-         CreaCatalogo(Prova, "Monete").Dispose()
-         ScriviStruttura(Path.Combine(Prova.Dati, "Templates", "Libri"), "Titolo")
-         Prova.Dialogo(Of Template)(Sub(Dialogo) Prova.Clic(Dialogo, "btnAnnulla"))
-         Dim Schermo As Configura = Prova.Avvia()
-         Assert.True(Schermo.IsDisposed OrElse Not Schermo.Visible)
       End Using
    End Sub
 
@@ -135,7 +139,7 @@ Public Class LavoriTest
                                               DirectCast(Banco.Campo(Dialogo, "gridCollezioni"), MyDataGrid).Row = Riga
                                               Prova.Clic(Dialogo, "btnOK")
                                            End Sub)
-      Return Prova.Avvia(Ricerca:=True)
+      Return Prova.Avvia()
    End Function
 
    ''' <summary>An item file of the catalogue: a first table with the given columns (name, value) and one row.</summary>
@@ -183,15 +187,28 @@ Public Class LavoriTest
    <Fact>
    Public Sub Trova_ScegliUnCatalogo_NeCaricaDatiEStrutturaColNomeBloccato()
       Using Prova As New Banco
-         Dim Schermo As Configura = CreaCatalogo(Prova, "Monete")
-         Prova.Dialogo(Of Ricerca.Collezione)(Sub(Dialogo) Prova.Clic(Dialogo, "btnNuovo"))
-         Prova.Clic(Schermo, "tlbBtnTrova")
-         Assert.True(DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Enabled)
-         Assert.Equal("", DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Text)
-         Schermo = Apri(Prova, 0)
+         CreaCatalogo(Prova, "Monete")
+         Dim Schermo As Configura = Apri(Prova, 0)
          Assert.Equal("Monete", DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Text)
          Assert.False(DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Enabled)
          Assert.Equal("Titolo", DirectCast(Banco.Campo(Schermo, "gridCampi_colNome"), MyDataGridTextColumn).Text)
+      End Using
+   End Sub
+
+   ''' <summary>TROVA, then a new catalogue: the templates are offered, and with none chosen the base structure is there.</summary>
+   <Fact>
+   Public Sub Trova_NuovoCatalogo_OffreIModelliSullaStrutturaBase()
+      Using Prova As New Banco
+         Dim Schermo As Configura = CreaCatalogo(Prova, "Monete")
+         ScriviStruttura(Path.Combine(Prova.Dati, "Templates", "Libri"), "Autore")
+         Prova.Dialogo(Of Ricerca.Collezione)(Sub(Dialogo) Prova.Clic(Dialogo, "btnNuovo"))
+         Prova.Dialogo(Of Template)(Sub(Dialogo) Prova.Clic(Dialogo, "btnAnnulla"))
+         Prova.Clic(Schermo, "tlbBtnTrova")
+         Assert.Empty(Prova.Risposte)
+         Assert.True(DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Enabled)
+         Assert.Equal("", DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Text)
+         Assert.Equal(30, DirectCast(Banco.Campo(Schermo, "gridCampi"), MyDataGrid).RowCount)
+         Assert.Equal("", DirectCast(Banco.Campo(Schermo, "gridCampi_colNome"), MyDataGridTextColumn).Text)
       End Using
    End Sub
 
@@ -359,7 +376,7 @@ Public Class LavoriTest
       Using Prova As New Banco
          CreaCatalogo(Prova, "Monete").Dispose()
          Prova.Dialogo(Of Ricerca.Collezione)(Sub(Dialogo) Prova.Clic(Dialogo, "btnAnnulla"))
-         Dim Schermo As Configura = Prova.Avvia(Ricerca:=True)
+         Dim Schermo As Configura = Prova.Avvia()
          Assert.True(Schermo.IsDisposed OrElse Not Schermo.Visible)
       End Using
    End Sub

@@ -267,6 +267,73 @@ Public Class RegoleTest
       End Using
    End Sub
 
+   ''' <summary>After A -> Z a value deleted in the grid stays in the working table as Deleted: OK drops it and keeps the others.</summary>
+   <Fact>
+   Public Sub ListaValori_AZPoiCancellato_OKTieneGliAltri()
+      Using Prova As New Banco
+         Dim Schermo As Configura = AvviaConModello(Prova, {Lista("Rock", "Jazz", "Pop")}, (1, 1, "Genere", "COMBO DROPDOWN"))
+         Impostazioni(Prova, Schermo, 0, Sub(f)
+                                            Prova.Clic(f, "btnOrdineAlfabetico")
+                                            DirectCast(Griglia(f), DataGridView).Rows(1).Selected = True
+                                            Banco.Chiama(Griglia(f), "ProcessDeleteKey", Keys.Delete)
+                                         End Sub)
+         Assert.Equal({"Jazz", "Rock"}, ValoriScritti(Schermo, "C1"))
+      End Using
+   End Sub
+
+   ''' <summary>The settings of a sub-field, reopened before the table's OK, show what was just set (number and drop-down list).</summary>
+   <Fact>
+   Public Sub Sottocampo_ImpostazioniRiaperte_MostranoLeUltime()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Campo(Schermo, 0, "Libro", "TABELLA")
+         Dim Viste As New List(Of String)
+         Impostazioni(Prova, Schermo, 0, Sub(f)
+                                            Sottocampo(f, 0, "Pagine", "NUMERO")
+                                            Sottocampo(f, 1, "Genere", "COMBO DROPDOWN")
+                                            Dim Apri = Sub(Riga As Integer, Azione As Action(Of DefinizioneCampo))
+                                                          Prova.Dialogo(Of DefinizioneCampo)(Azione)
+                                                          Prova.Pulsante(Griglia(f), Riga, Colonna(f, "gridCampo_Tabella_colCaratteristiche"))
+                                                       End Sub
+                                            Dim NoDigit = Function(n As DefinizioneCampo) DirectCast(Casella(n, "chkNascondiDigitazione"), CheckBox)
+                                            Apri(0, Sub(n)
+                                                       Casella(n, "txtValoreMax").Text = "900"
+                                                       NoDigit(n).Checked = True
+                                                       Prova.Clic(n, "btnOK")
+                                                    End Sub)
+                                            Apri(1, Sub(n)
+                                                       Valori(n, "Rock")
+                                                       Prova.Clic(n, "btnOK")
+                                                    End Sub)
+                                            Apri(0, Sub(n)
+                                                       Viste.Add(Casella(n, "txtValoreMax").Text & " " & NoDigit(n).Checked)
+                                                       Prova.Clic(n, "btnAnnulla")
+                                                    End Sub)
+                                            Apri(1, Sub(n)
+                                                       Viste.Add(String.Join(" ", Mostrati(Griglia(n), Colonna(n, "gridCampo_Combo_colValori"), Griglia(n).RowCount)))
+                                                       Prova.Clic(n, "btnAnnulla")
+                                                    End Sub)
+                                         End Sub)
+         Assert.Equal({"900 True", "Rock"}, Viste)
+      End Using
+   End Sub
+
+   ''' <summary>A sub-field's type corrected from text to number gets the settings of a number.</summary>
+   <Fact>
+   Public Sub Sottocampo_TipoCambiato_PrendeLeImpostazioniDelNuovoTipo()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Campo(Schermo, 0, "Libro", "TABELLA")
+         Impostazioni(Prova, Schermo, 0, Sub(f)
+                                            Sottocampo(f, 0, "Pagine", "TESTO")
+                                            ScegliTipo(f, 0, "NUMERO", "gridCampo_Tabella_colTipo")
+                                         End Sub)
+         Dim Definita As DataTable = Definizione(Schermo, "C1T1")
+         Assert.True(Definita.Columns.Contains("ValoreMax"))
+         Assert.False(Definita.Columns.Contains("CaratteriMax"))
+      End Using
+   End Sub
+
    <Fact>
    Public Sub Impostazioni_Annulla_NonScriveNulla()
       Using Prova As New Banco

@@ -3,7 +3,8 @@ Namespace My
    ''' <summary>
    ''' The start of the program: Configura on the data folder named by the COLLEZIONI_DATI
    ''' environment variable, by default the folder Dati beside the program, created when missing.
-   ''' The argument --ricerca starts with the catalogue search.
+   ''' With catalogues on file it starts with the catalogue search, whose new-catalogue choice
+   ''' leads to a new one; otherwise with a new catalogue.
    ''' </summary>
    Partial Friend Class MyApplication
 
@@ -22,7 +23,9 @@ Namespace My
          IO.Directory.CreateDirectory(PercorsoDati)
          Dim FormConfigura As New Global.Collezioni.Configura
          FormConfigura.ConfigurazioniSoftware = New Global.Configurazioni.ConfigurazioniSoftware(PercorsoDati)
-         FormConfigura.RicercaDaMenu = Me.CommandLineArgs.Contains("--ricerca")
+         Dim Elenco As New Global.Configurazioni.Cataloghi With {.ConfigurazioniSoftware = FormConfigura.ConfigurazioniSoftware}
+         Elenco.LoadTable()
+         FormConfigura.RicercaDaMenu = Elenco.dtArchivio.Rows.Count > 0
          Me.MainForm = FormConfigura
       End Sub
 
