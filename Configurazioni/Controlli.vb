@@ -56,6 +56,22 @@ Public Class MyTextBox
    End Sub
 
    ''' <summary>
+   ''' A box disabled while it is the active control of its form passes the focus on to the next
+   ''' input, as on Windows: under Mono it keeps it (a form hidden behind a dialog gives it back
+   ''' when shown again), and the keys reach nothing. Done after the current event, when such a
+   ''' form is shown again.
+   ''' </summary>
+   Protected Overrides Sub OnEnabledChanged(ByVal e As EventArgs)
+      MyBase.OnEnabledChanged(e)
+      If Not Me.Enabled AndAlso Me.IsHandleCreated Then Me.BeginInvoke(New MethodInvoker(AddressOf LasciaIlFuoco))
+   End Sub
+
+   Private Sub LasciaIlFuoco()
+      Dim Schermo As Form = Me.FindForm()
+      If Not Me.Enabled AndAlso Schermo IsNot Nothing AndAlso Schermo.ActiveControl Is Me Then Schermo.SelectNextControl(Me, True, True, True, True)
+   End Sub
+
+   ''' <summary>
    ''' Sets the maximum length and a width that shows up to 60 characters of it.
    ''' </summary>
    Public Sub Definisci_MaxLenght(ByVal Caratteri As Integer)

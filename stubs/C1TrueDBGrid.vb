@@ -531,12 +531,32 @@ Namespace C1.Win.C1TrueDBGrid
 
       Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
          If (e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter) AndAlso e.Modifiers = Keys.None AndAlso Row >= RowCount - 1 AndAlso AggiungiRiga() Then Return True
+         ' Escape cancels the edit; under Mono the focus then stays in the hidden box that edited the
+         ' cell, where keys reach nothing: it goes back to the grid, as after an edit ended by Enter.
+         If e.KeyCode = Keys.Escape AndAlso MyBase.IsCurrentCellInEditMode AndAlso MyBase.ProcessDataGridViewKey(e) Then
+            MyBase.Focus()
+            Return True
+         End If
          Return MyBase.ProcessDataGridViewKey(e)
       End Function
 
       Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
          If (keyData = Keys.Down OrElse keyData = Keys.Enter) AndAlso Row >= RowCount - 1 AndAlso AggiungiRiga() Then Return True
          Return MyBase.ProcessDialogKey(keyData)
+      End Function
+
+      ''' <summary>
+      ''' A key pressed in the box that edits a cell goes to the form first (KeyPreview), as on
+      ''' Windows: under Mono the grid keeps every key the box wants from the form, and the screens'
+      ''' command keys did nothing in an open cell. Control's ProcessKeyPreview, which hands the key
+      ''' to the parent, is reached past the DataGridView's only by reflection.
+      ''' </summary>
+      Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
+         Dim Casella As IDataGridViewEditingControl = TryCast(MyBase.EditingControl, IDataGridViewEditingControl)
+         If m.Msg = &H100 AndAlso MyBase.IsCurrentCellInEditMode AndAlso Casella IsNot Nothing AndAlso MyBase.Parent IsNot Nothing AndAlso Casella.EditingControlWantsInputKey(CType(m.WParam.ToInt32, Keys) Or Control.ModifierKeys, False) Then
+            Return CBool(GetType(Control).GetMethod("ProcessKeyPreview", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(MyBase.Parent, New Object() {m}))
+         End If
+         Return MyBase.ProcessKeyPreview(m)
       End Function
 
       Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)

@@ -364,4 +364,35 @@ Public Class LavoriTest
       End Using
    End Sub
 
+   ' ---- REAL KEYS
+
+   ''' <summary>
+   ''' Presses a function key as the keyboard does, on the control with the focus, and lets it run.
+   ''' Mono's SendKeys has no X key for the function keys (it types the letter of the same code):
+   ''' it is given the one of this key first.
+   ''' </summary>
+   Friend Shared Sub Premi(ByVal Prova As Banco, ByVal Tasto As Keys)
+      Dim Simboli() As Integer = GetType(Form).Assembly.GetType("System.Windows.Forms.X11Keyboard").GetField("nonchar_vkey_key", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+      Simboli(Tasto) = &HFFBE + Tasto - Keys.F1
+      SendKeys.SendWait("{" & Tasto.ToString & "}")
+      Prova.Attendi()
+   End Sub
+
+   <Fact>
+   Public Sub Tasti_DopoSalvaColNomeBloccato_IComandiRispondono()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Dim Nome As Control = Banco.Campo(Schermo, "txtCatalogo")
+         Nome.Text = "Monete"
+         Nome.Focus()
+         ' OK once the box has the focus, as a user: the screen takes it back when the box closes.
+         Prova.Risposte.Enqueue(Function(Dialogo) Dialogo.ContainsFocus)
+         Prova.Rispondi("OK")
+         Premi(Prova, Keys.F3)
+         Assert.False(Nome.Enabled)
+         Premi(Prova, Keys.F5)
+         Assert.True(Nome.Enabled)
+      End Using
+   End Sub
+
 End Class
