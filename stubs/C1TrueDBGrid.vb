@@ -509,13 +509,13 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       ''' <summary>
-      ''' Once the user has left the row he added, drops it if it is still empty and keeps the row
-      ''' he went to current.
+      ''' Once the user has left the row he added, or the grid (Lasciata), drops the row if it is
+      ''' still empty and keeps the row he went to current.
       ''' </summary>
-      Private Sub ControllaRigaAggiunta()
+      Private Sub ControllaRigaAggiunta(ByVal Lasciata As Boolean)
          If RigaAggiunta Is Nothing Then Exit Sub
          Dim Corrente As DataRow = RigaCorrente()
-         If Corrente Is RigaAggiunta AndAlso (MyBase.ContainsFocus OrElse MyBase.IsCurrentCellInEditMode) Then Exit Sub
+         If Corrente Is RigaAggiunta AndAlso Not Lasciata AndAlso (MyBase.ContainsFocus OrElse MyBase.IsCurrentCellInEditMode) Then Exit Sub
          Dim Riga As DataRow = RigaAggiunta
          RigaAggiunta = Nothing
          If Riga.RowState = DataRowState.Detached OrElse Not RigaVuota(Riga) Then Exit Sub
@@ -526,7 +526,7 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       Private Sub RichiediControlloRigaAggiunta()
-         If RigaAggiunta IsNot Nothing AndAlso MyBase.IsHandleCreated Then MyBase.BeginInvoke(New MethodInvoker(AddressOf ControllaRigaAggiunta))
+         If RigaAggiunta IsNot Nothing AndAlso MyBase.IsHandleCreated Then MyBase.BeginInvoke(New MethodInvoker(Sub() ControllaRigaAggiunta(False)))
       End Sub
 
       Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
@@ -572,9 +572,14 @@ Namespace C1.Win.C1TrueDBGrid
          If RigaAggiunta IsNot Nothing AndAlso RigaCorrente() IsNot RigaAggiunta Then RichiediControlloRigaAggiunta()
       End Sub
 
+      ''' <summary>
+      ''' A row added and left empty goes at once when the grid loses the focus, before the control
+      ''' that takes it acts (a button's click handler reads the table): under Mono the grid still
+      ''' holds the focus here.
+      ''' </summary>
       Protected Overrides Sub OnLeave(ByVal e As EventArgs)
          MyBase.OnLeave(e)
-         RichiediControlloRigaAggiunta()
+         ControllaRigaAggiunta(True)
       End Sub
 
       ''' <summary>
@@ -619,7 +624,7 @@ Namespace C1.Win.C1TrueDBGrid
          ElseIf Colonna.ValueItems.Presentation = PresentationEnum.CheckBox Then
             Nuova = New DataGridViewCheckBoxColumn
          Else
-            Nuova = New DataGridViewTextBoxColumn
+            Nuova = New DataGridViewTextBoxColumn With {.CellTemplate = New CellaTesto}
          End If
 
          With Nuova
@@ -672,12 +677,17 @@ Namespace C1.Win.C1TrueDBGrid
 
       ''' <summary>
       ''' Under Mono no edit marks the cell dirty: the choice the user picks in the combo that
-      ''' edits a cell is committed here.
+      ''' edits a cell is committed here. The combo opens on the cell's own choice, none for an empty
+      ''' cell: under Mono it keeps the choice of its last use, which the end of the edit would store.
+      ''' No choice (-1) holds only when set from the first one: from another, the combo's binding to
+      ''' its list puts the first one back.
       ''' </summary>
       Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)
          MyBase.OnEditingControlShowing(e)
          Dim Combo As ComboBox = TryCast(e.Control, ComboBox)
          If Combo IsNot Nothing Then
+            Combo.SelectedIndex = 0
+            Combo.SelectedIndex = Combo.FindStringExact(If(MyBase.CurrentCell.FormattedValue, String.Empty).ToString)
             RemoveHandler Combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
             AddHandler Combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
          End If
@@ -778,8 +788,22 @@ Namespace C1.Win.C1TrueDBGrid
    End Class
 
    ''' <summary>
+   ''' Text cell that stores no value for an empty text, as on Windows: under Mono it stores the empty
+   ''' text, and an empty cell only opened and left is changed.
+   ''' </summary>
+   Friend Class CellaTesto
+      Inherits DataGridViewTextBoxCell
+
+      Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, ByVal formattedValueTypeConverter As System.ComponentModel.TypeConverter, ByVal valueTypeConverter As System.ComponentModel.TypeConverter) As Object
+         If String.IsNullOrEmpty(TryCast(formattedValue, String)) Then Return cellStyle.DataSourceNullValue
+         Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+      End Function
+   End Class
+
+   ''' <summary>
    ''' Combo cell that stores the Value of the choice whose DisplayValue was picked: under Mono the
-   ''' combo column stores the shown text.
+   ''' combo column stores the shown text. With no choice it stores no value, as on Windows, not the
+   ''' empty text.
    ''' </summary>
    Friend Class CellaCombo
       Inherits DataGridViewComboBoxCell
@@ -790,6 +814,7 @@ Namespace C1.Win.C1TrueDBGrid
             Dim Scelta As ValueItem = Griglia.SceltaCombo(Me.ColumnIndex, formattedValue, True)
             If Scelta IsNot Nothing Then Return Scelta.Value
          End If
+         If String.IsNullOrEmpty(TryCast(formattedValue, String)) Then Return cellStyle.DataSourceNullValue
          Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
       End Function
    End Class

@@ -505,4 +505,24 @@ Public Class RegoleTest
       End Using
    End Sub
 
+   ' ---- A ROW ADDED AND NEVER TYPED INTO
+
+   ''' <summary>Enter on the last value adds a row; OK, which takes the focus from the grid, does not see it.</summary>
+   <Fact>
+   Public Sub ListaValori_RigaAggiuntaVuota_NonEUnValore()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Campo(Schermo, 0, "Genere", "COMBO DROPDOWN")
+         Impostazioni(Prova, Schermo, 0, Sub(f)
+                                            Valori(f, "Rock", "Jazz")
+                                            Dim G As MyDataGrid = Griglia(f)
+                                            G.Focus()
+                                            G.Row = G.RowCount - 1
+                                            Banco.Chiama(G, "ProcessDialogKey", Keys.Enter)
+                                            Casella(f, "btnOK").Focus()
+                                         End Sub)
+         Assert.Equal({"Rock", "Jazz"}, ValoriScritti(Schermo, "C1"))
+      End Using
+   End Sub
+
 End Class
