@@ -272,7 +272,8 @@ Public Class ConfigurazioniSoftware
    End Function
 
    ''' <summary>
-   ''' Empties every input with a DataField.
+   ''' Empties every input with a DataField; the text of the input with the focus is its OldValue
+   ''' again, so a change is told from there.
    ''' </summary>
    Public Sub AzzeraForm(ByVal Form As Form)
       For Each Oggetto As Control In Ingressi(Form)
@@ -282,10 +283,12 @@ Public Class ConfigurazioniSoftware
             Oggetto.Text = String.Empty
          End If
       Next
+      MyObjDefinition.objActiveControl.OldValue = MyObjDefinition.objActiveControl.Oggetto.Text
    End Sub
 
    ''' <summary>
-   ''' Fills every input with a DataField from that column of the row.
+   ''' Fills every input with a DataField from that column of the row; the text of the input with
+   ''' the focus is its OldValue again, so a change is told from there.
    ''' </summary>
    Public Sub RiempiForm(ByVal Form As Form, ByVal Riga As DataRow)
       For Each Oggetto As Control In Ingressi(Form)
@@ -298,6 +301,7 @@ Public Class ConfigurazioniSoftware
             End If
          End If
       Next
+      MyObjDefinition.objActiveControl.OldValue = MyObjDefinition.objActiveControl.Oggetto.Text
    End Sub
 
    ''' <summary>

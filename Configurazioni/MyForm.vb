@@ -62,8 +62,8 @@ Public Class MyObjDefinition
    Public Shared ReadOnly objActiveControl As New OggettoAttivo
 
    ''' <summary>
-   ''' The input that has the focus (Oggetto) and its text when it got it (OldValue), so that a
-   ''' screen can tell a change.
+   ''' The input that has the focus (Oggetto) and its text when it got it or the form was filled
+   ''' (OldValue), so that a screen can tell a change.
    ''' </summary>
    Public Class OggettoAttivo
       Public Oggetto As Control = New Control

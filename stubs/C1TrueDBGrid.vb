@@ -359,8 +359,9 @@ Namespace C1.Win.C1TrueDBGrid
       ' True while code, not the user, writes a cell.
       Friend ScritturaDaCodice As Boolean
       Private InCommitImmediato As Boolean
-      ' The cell and value of the last BeforeColUpdate in this edit: under Mono a check cell
-      ' committed at the click is committed again, unchanged, when the edit ends.
+      ' The cell and its value when the edit began, then at each BeforeColUpdate of the edit: under
+      ' Mono the end of an edit commits the value again, changed or not (a check cell committed at
+      ' the click too).
       Private UltimoAggiornamento As Tuple(Of Integer, Integer, Object)
 
       Public Sub New()
@@ -707,8 +708,8 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       ''' <summary>
-      ''' A value the user committed in the current cell raises BeforeColUpdate; values written by
-      ''' code do not.
+      ''' A value the user committed in the current cell raises BeforeColUpdate when it changed the
+      ''' cell; values written by code do not.
       ''' </summary>
       Protected Overrides Sub OnCellValueChanged(ByVal e As DataGridViewCellEventArgs)
          MyBase.OnCellValueChanged(e)
@@ -723,7 +724,7 @@ Namespace C1.Win.C1TrueDBGrid
 
       Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
          MyBase.OnCellBeginEdit(e)
-         UltimoAggiornamento = Nothing
+         UltimoAggiornamento = New Tuple(Of Integer, Integer, Object)(e.RowIndex, e.ColumnIndex, MyBase.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
       End Sub
 
       ''' <summary>

@@ -364,7 +364,7 @@ Public Class LavoriTest
       End Using
    End Sub
 
-   ' ---- REAL KEYS
+   ' ---- REAL KEYS, AND EDITS THAT CHANGE NOTHING
 
    ''' <summary>
    ''' Presses a function key as the keyboard does, on the control with the focus, and lets it run.
@@ -392,6 +392,19 @@ Public Class LavoriTest
          Assert.False(Nome.Enabled)
          Premi(Prova, Keys.F5)
          Assert.True(Nome.Enabled)
+      End Using
+   End Sub
+
+   <Fact>
+   Public Sub ModificheNonSalvate_CellaApertaELasciataUguale_NessunaDomanda()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Dim Griglia As DataGridView = Banco.Campo(Schermo, "gridCampi")
+         Griglia.CurrentCell = Griglia.Rows(0).Cells(2)
+         Griglia.BeginEdit(True)
+         Griglia.EndEdit()
+         Prova.Clic(Schermo, "tlbBtnNuovo")
+         Assert.Empty(Prova.Messaggi)
       End Using
    End Sub
 
