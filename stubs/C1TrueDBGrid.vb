@@ -359,8 +359,9 @@ Namespace C1.Win.C1TrueDBGrid
       ' True while code, not the user, writes a cell.
       Friend ScritturaDaCodice As Boolean
       Private InCommitImmediato As Boolean
-      ' The cell and value of the last BeforeColUpdate in this edit: under Mono a check cell
-      ' committed at the click is committed again, unchanged, when the edit ends.
+      ' The cell and its value when the edit began, then at each BeforeColUpdate of the edit: under
+      ' Mono the end of an edit commits the value again, changed or not (a check cell committed at
+      ' the click too).
       Private UltimoAggiornamento As Tuple(Of Integer, Integer, Object)
 
       Public Sub New()
@@ -509,13 +510,13 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       ''' <summary>
-      ''' Once the user has left the row he added, drops it if it is still empty and keeps the row
-      ''' he went to current.
+      ''' Once the user has left the row he added, or the grid (Lasciata), drops the row if it is
+      ''' still empty and keeps the row he went to current.
       ''' </summary>
-      Private Sub ControllaRigaAggiunta()
+      Private Sub ControllaRigaAggiunta(ByVal Lasciata As Boolean)
          If RigaAggiunta Is Nothing Then Exit Sub
          Dim Corrente As DataRow = RigaCorrente()
-         If Corrente Is RigaAggiunta AndAlso (MyBase.ContainsFocus OrElse MyBase.IsCurrentCellInEditMode) Then Exit Sub
+         If Corrente Is RigaAggiunta AndAlso Not Lasciata AndAlso (MyBase.ContainsFocus OrElse MyBase.IsCurrentCellInEditMode) Then Exit Sub
          Dim Riga As DataRow = RigaAggiunta
          RigaAggiunta = Nothing
          If Riga.RowState = DataRowState.Detached OrElse Not RigaVuota(Riga) Then Exit Sub
@@ -526,17 +527,37 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       Private Sub RichiediControlloRigaAggiunta()
-         If RigaAggiunta IsNot Nothing AndAlso MyBase.IsHandleCreated Then MyBase.BeginInvoke(New MethodInvoker(AddressOf ControllaRigaAggiunta))
+         If RigaAggiunta IsNot Nothing AndAlso MyBase.IsHandleCreated Then MyBase.BeginInvoke(New MethodInvoker(Sub() ControllaRigaAggiunta(False)))
       End Sub
 
       Protected Overrides Function ProcessDataGridViewKey(ByVal e As KeyEventArgs) As Boolean
          If (e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter) AndAlso e.Modifiers = Keys.None AndAlso Row >= RowCount - 1 AndAlso AggiungiRiga() Then Return True
+         ' Escape cancels the edit; under Mono the focus then stays in the hidden box that edited the
+         ' cell, where keys reach nothing: it goes back to the grid, as after an edit ended by Enter.
+         If e.KeyCode = Keys.Escape AndAlso MyBase.IsCurrentCellInEditMode AndAlso MyBase.ProcessDataGridViewKey(e) Then
+            MyBase.Focus()
+            Return True
+         End If
          Return MyBase.ProcessDataGridViewKey(e)
       End Function
 
       Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
          If (keyData = Keys.Down OrElse keyData = Keys.Enter) AndAlso Row >= RowCount - 1 AndAlso AggiungiRiga() Then Return True
          Return MyBase.ProcessDialogKey(keyData)
+      End Function
+
+      ''' <summary>
+      ''' A key pressed in the box that edits a cell goes to the form first (KeyPreview), as on
+      ''' Windows: under Mono the grid keeps every key the box wants from the form, and the screens'
+      ''' command keys did nothing in an open cell. Control's ProcessKeyPreview, which hands the key
+      ''' to the parent, is reached past the DataGridView's only by reflection.
+      ''' </summary>
+      Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
+         Dim Casella As IDataGridViewEditingControl = TryCast(MyBase.EditingControl, IDataGridViewEditingControl)
+         If m.Msg = &H100 AndAlso MyBase.IsCurrentCellInEditMode AndAlso Casella IsNot Nothing AndAlso MyBase.Parent IsNot Nothing AndAlso Casella.EditingControlWantsInputKey(CType(m.WParam.ToInt32, Keys) Or Control.ModifierKeys, False) Then
+            Return CBool(GetType(Control).GetMethod("ProcessKeyPreview", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(MyBase.Parent, New Object() {m}))
+         End If
+         Return MyBase.ProcessKeyPreview(m)
       End Function
 
       Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
@@ -552,9 +573,14 @@ Namespace C1.Win.C1TrueDBGrid
          If RigaAggiunta IsNot Nothing AndAlso RigaCorrente() IsNot RigaAggiunta Then RichiediControlloRigaAggiunta()
       End Sub
 
+      ''' <summary>
+      ''' A row added and left empty goes at once when the grid loses the focus, before the control
+      ''' that takes it acts (a button's click handler reads the table): under Mono the grid still
+      ''' holds the focus here.
+      ''' </summary>
       Protected Overrides Sub OnLeave(ByVal e As EventArgs)
          MyBase.OnLeave(e)
-         RichiediControlloRigaAggiunta()
+         ControllaRigaAggiunta(True)
       End Sub
 
       ''' <summary>
@@ -599,7 +625,7 @@ Namespace C1.Win.C1TrueDBGrid
          ElseIf Colonna.ValueItems.Presentation = PresentationEnum.CheckBox Then
             Nuova = New DataGridViewCheckBoxColumn
          Else
-            Nuova = New DataGridViewTextBoxColumn
+            Nuova = New DataGridViewTextBoxColumn With {.CellTemplate = New CellaTesto}
          End If
 
          With Nuova
@@ -652,12 +678,17 @@ Namespace C1.Win.C1TrueDBGrid
 
       ''' <summary>
       ''' Under Mono no edit marks the cell dirty: the choice the user picks in the combo that
-      ''' edits a cell is committed here.
+      ''' edits a cell is committed here. The combo opens on the cell's own choice, none for an empty
+      ''' cell: under Mono it keeps the choice of its last use, which the end of the edit would store.
+      ''' No choice (-1) holds only when set from the first one: from another, the combo's binding to
+      ''' its list puts the first one back.
       ''' </summary>
       Protected Overrides Sub OnEditingControlShowing(ByVal e As DataGridViewEditingControlShowingEventArgs)
          MyBase.OnEditingControlShowing(e)
          Dim Combo As ComboBox = TryCast(e.Control, ComboBox)
          If Combo IsNot Nothing Then
+            Combo.SelectedIndex = 0
+            Combo.SelectedIndex = Combo.FindStringExact(If(MyBase.CurrentCell.FormattedValue, String.Empty).ToString)
             RemoveHandler Combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
             AddHandler Combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
          End If
@@ -677,8 +708,8 @@ Namespace C1.Win.C1TrueDBGrid
       End Sub
 
       ''' <summary>
-      ''' A value the user committed in the current cell raises BeforeColUpdate; values written by
-      ''' code do not.
+      ''' A value the user committed in the current cell raises BeforeColUpdate when it changed the
+      ''' cell; values written by code do not.
       ''' </summary>
       Protected Overrides Sub OnCellValueChanged(ByVal e As DataGridViewCellEventArgs)
          MyBase.OnCellValueChanged(e)
@@ -693,7 +724,7 @@ Namespace C1.Win.C1TrueDBGrid
 
       Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
          MyBase.OnCellBeginEdit(e)
-         UltimoAggiornamento = Nothing
+         UltimoAggiornamento = New Tuple(Of Integer, Integer, Object)(e.RowIndex, e.ColumnIndex, MyBase.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
       End Sub
 
       ''' <summary>
@@ -758,8 +789,22 @@ Namespace C1.Win.C1TrueDBGrid
    End Class
 
    ''' <summary>
+   ''' Text cell that stores no value for an empty text, as on Windows: under Mono it stores the empty
+   ''' text, and an empty cell only opened and left is changed.
+   ''' </summary>
+   Friend Class CellaTesto
+      Inherits DataGridViewTextBoxCell
+
+      Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, ByVal formattedValueTypeConverter As System.ComponentModel.TypeConverter, ByVal valueTypeConverter As System.ComponentModel.TypeConverter) As Object
+         If String.IsNullOrEmpty(TryCast(formattedValue, String)) Then Return cellStyle.DataSourceNullValue
+         Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+      End Function
+   End Class
+
+   ''' <summary>
    ''' Combo cell that stores the Value of the choice whose DisplayValue was picked: under Mono the
-   ''' combo column stores the shown text.
+   ''' combo column stores the shown text. With no choice it stores no value, as on Windows, not the
+   ''' empty text.
    ''' </summary>
    Friend Class CellaCombo
       Inherits DataGridViewComboBoxCell
@@ -770,6 +815,7 @@ Namespace C1.Win.C1TrueDBGrid
             Dim Scelta As ValueItem = Griglia.SceltaCombo(Me.ColumnIndex, formattedValue, True)
             If Scelta IsNot Nothing Then Return Scelta.Value
          End If
+         If String.IsNullOrEmpty(TryCast(formattedValue, String)) Then Return cellStyle.DataSourceNullValue
          Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
       End Function
    End Class
