@@ -100,8 +100,9 @@ Public Class Banco
       Finally
          InCorso.Remove(Risposta)
       End Try
-      If Not Usata Then Rifiuta(Dialogo)
-      If Usata Then
+      If Not Usata Then
+         Rifiuta(Dialogo)
+      Else
          Dim Resto As List(Of Func(Of Form, Boolean)) = Risposte.Where(Function(r) r IsNot Risposta).ToList
          Risposte.Clear()
          Resto.ForEach(AddressOf Risposte.Enqueue)
@@ -169,10 +170,7 @@ Public Class Banco
 
    ''' <summary>Clicks the button cell of a grid row (settings, delete) and lets it run.</summary>
    Public Sub Pulsante(ByVal Griglia As MyDataGrid, ByVal Riga As Integer, ByVal Colonna As C1.Win.C1TrueDBGrid.C1DataColumn)
-      Dim Vista As DataGridView = Griglia
-      Dim Indice As Integer = Griglia.Columns.Cast(Of C1.Win.C1TrueDBGrid.C1DataColumn).ToList.IndexOf(Colonna)
-      Vista.CurrentCell = Vista.Rows(Riga).Cells(Indice)
-      Chiama(Griglia, "OnCellContentClick", New DataGridViewCellEventArgs(Indice, Riga))
+      Spunta(Griglia, Riga, Colonna)
       Attendi()
    End Sub
 
