@@ -22,6 +22,15 @@ Public Class MyForm
    End Sub
 
    ''' <summary>
+   ''' The background image a screen loads from its file goes with the screen, so the file is no
+   ''' longer held.
+   ''' </summary>
+   Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+      If disposing AndAlso Me.BackgroundImage IsNot Nothing Then Me.BackgroundImage.Dispose()
+      MyBase.Dispose(disposing)
+   End Sub
+
+   ''' <summary>
    ''' Centres the form in the working area of the monitor the user is on; a form taller than the
    ''' area starts at its top.
    ''' </summary>

@@ -714,6 +714,7 @@ Public Class Configura
                     .HasSearchFromWeb = bHasSearchFromWeb
 
                     .ShowDialog()   'set struttura campo
+                    .Dispose()
                 End With
                 ' The form is marked modified once the dialog closes, whatever was done in it.
                 bModifica = True
@@ -813,6 +814,7 @@ Public Class Configura
                     ' the Catch and is never copied. An existing file with the same name in the
                     ' background folder is kept and used instead of the copy.
                     Dim NewImage As Image = Bitmap.FromFile(.FileName)
+                    NewImage.Dispose()
                     Dim NameImage As String = System.IO.Path.GetFileName(.FileName)
 
                     'copia il file nella cartella Sfondi
@@ -1010,7 +1012,7 @@ Public Class Configura
                         ' Structure rows are never removed: deleting a field clears its name and
                         ' type, so its Codice keeps its slot.
                         For Each RowCampo As DataRow In GestioneCatalogoStruttura.dtArchivio.Rows
-                            Dim dvCampo_Old As New DataView(dtCampi_Old, "Codice = " & RowCampo("Codice").ToString, String.Empty, DataViewRowState.CurrentRows)
+                            Dim dvCampo_Old As New DataView(dtCampi_Old, "Codice = '" & RowCampo("Codice").ToString & "'", String.Empty, DataViewRowState.CurrentRows)
                             ' Column and definition keys are "C" followed by Codice, so Codice 7
                             ' gives C7; the photo field is keyed "FOTO" instead.
                             If RowCampo("Codice").ToString.ToUpper <> "FOTO" Then
@@ -1280,8 +1282,9 @@ Public Class Configura
                                                         If dvCampoT_Old.Count = 0 OrElse dvCampoT_Old(0)("Tipo") Is DBNull.Value OrElse dvCampoT_Old(0)("Tipo").ToString.Trim.Length = 0 Then  'caso CAMPO NUOVO
                                                             For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
                                                                 ' Only files starting with "T" under Tabelle are
-                                                                ' table files.
-                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                ' table files, and "T" plus the table's Codice
+                                                                ' (T4.xml for C4) holds this table's rows.
+                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                     RidefinisciCampo(NomeFile, CodiceCampoTabella, False, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTemp))
                                                                 End If
                                                             Next
@@ -1294,20 +1297,20 @@ Public Class Configura
                                                                             ' when the new CaratteriMAX is below the old one.
                                                                             If Not dsDefinizioni_Old.Tables(KeyTempT).Columns.Contains("CaratteriMAX") OrElse CInt(GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT).Rows(0)("CaratteriMAX")) < CInt(dsDefinizioni_Old.Tables(KeyTempT).Rows(0)("CaratteriMAX")) Then
                                                                                 For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                                    If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                                    If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                                         RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                                     End If
                                                                                 Next
                                                                             End If
                                                                         Case GestioneCatalogoStruttura.TipoComboDropDown.Codice
                                                                             For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                                     RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                                 End If
                                                                             Next
                                                                         Case GestioneCatalogoStruttura.TipoNumero.Codice, GestioneCatalogoStruttura.TipoCheck.Codice, GestioneCatalogoStruttura.TipoData.Codice
                                                                             For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                                     RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                                 End If
                                                                             Next
@@ -1319,21 +1322,21 @@ Public Class Configura
                                                                             ' ValoreMax or DecimaliMax went down.
                                                                             If CDbl(GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT).Rows(0)("ValoreMax")) < CDbl(dsDefinizioni_Old.Tables(KeyTempT).Rows(0)("ValoreMax")) OrElse CInt(GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT).Rows(0)("DecimaliMax")) < CInt(dsDefinizioni_Old.Tables(KeyTempT).Rows(0)("DecimaliMax")) Then
                                                                                 For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                                    If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                                    If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                                         RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                                     End If
                                                                                 Next
                                                                             End If
                                                                         Case GestioneCatalogoStruttura.TipoTesto.Codice, GestioneCatalogoStruttura.TipoComboDropDown.Codice, GestioneCatalogoStruttura.TipoCheck.Codice, GestioneCatalogoStruttura.TipoData.Codice, GestioneCatalogoStruttura.TipoCombo.Codice
                                                                             For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                                     RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                                 End If
                                                                             Next
                                                                     End Select
                                                                 Case GestioneCatalogoStruttura.TipoComboDropDown.Codice
                                                                     For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                        If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                        If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                             RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                         End If
                                                                     Next
@@ -1342,7 +1345,7 @@ Public Class Configura
                                                                     ' still a check.
                                                                     If Not RowCampoT("Tipo").ToString = GestioneCatalogoStruttura.TipoCheck.Codice Then
                                                                         For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                            If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                            If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                                 RidefinisciCampo(NomeFile, CodiceCampoTabella, True, RowCampoT("Tipo").ToString, GestioneCatalogoStruttura.dtDefinizioniCampo(KeyTempT))
                                                                             End If
                                                                         Next
@@ -1355,7 +1358,7 @@ Public Class Configura
                                                         ' before.
                                                         If dvCampoT_Old.Count > 0 AndAlso Not dvCampoT_Old(0)("Tipo") Is DBNull.Value Then
                                                             For Each NomeFile As String In System.IO.Directory.GetFiles(PercorsoDB & "\Tabelle")
-                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & KeyTemp.Substring(1) Then 'TABELLE
+                                                                If Mid(System.IO.Path.GetFileName(NomeFile), 1, 1).ToUpper = "T" AndAlso KeyTemp = "C" & System.IO.Path.GetFileNameWithoutExtension(NomeFile).Substring(1) Then 'TABELLE
                                                                     RidefinisciCampo(NomeFile, CodiceCampoTabella, True, String.Empty)
                                                                 End If
                                                             Next

@@ -433,6 +433,7 @@ Public Class DefinizioneCampo
             txtRigheMax.Left = lblRigheMax.Left + lblRigheMax.Width + (20 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
 
             Top2 = panelRow2.Top + panelRow2.Height
+            If HasSearchFromWeb = True Then Top2 = panelRow3.Top + panelRow3.Height
             If LeftMax < txtRigheMax.Left + txtRigheMax.Width Then LeftMax = txtRigheMax.Left + txtRigheMax.Width
 
          Case GestioneCatalogoStruttura.TipoNumero.Codice
@@ -444,6 +445,7 @@ Public Class DefinizioneCampo
 
          Case GestioneCatalogoStruttura.TipoCombo.Codice
             Top2 = panelRow2.Top + panelRow2.Height
+            If HasSearchFromWeb = True Then Top2 = panelRow3.Top + panelRow3.Height
             If LeftMax < txtCaratteriMax.Left + txtCaratteriMax.Width Then LeftMax = txtCaratteriMax.Left + txtCaratteriMax.Width
 
          Case GestioneCatalogoStruttura.TipoComboDropDown.Codice
@@ -748,12 +750,13 @@ Public Class DefinizioneCampo
             Next
          Next
 
-         ' Pads the table to ten rows. Each blank row gets the next code so it already has a key
-         ' if a type is chosen. With four stored rows, rows with codes 5 to 10 are added. With ten
-         ' or more, none are added.
+         ' Pads the table to ten rows. Each blank row gets the code after the greatest one so it
+         ' already has a key of its own if a type is chosen. With four stored rows coded 1 to 4,
+         ' rows with codes 5 to 10 are added; with 1, 2, 4 and 5, codes 6 to 11. With ten or more
+         ' rows, none are added.
          For Riga = IndiceRiga + 1 To 10
             dr = .Rows.Add()
-            dr.Item("Codice") = Riga
+            dr.Item("Codice") = Val(.Compute("MAX(Codice)", String.Empty).ToString) + 1
          Next
       End With
       '***********************************************************************************
@@ -868,6 +871,7 @@ Public Class DefinizioneCampo
                      If DefinizioneCampo_Temp.bSeleziona = True Then
                         dtDefinizioniCampo_Tabella = DefinizioneCampo_Temp.dtDefinizioniCampo_Tabella
                      End If
+                     DefinizioneCampo_Temp.Dispose()
                      DefinizioneCampo_Temp = Nothing
 
                      bModifica = True
@@ -1029,10 +1033,11 @@ Public Class DefinizioneCampo
             drOldComboValues.Item("NoDigit") = CBool(chkNascondiDigitazione.Checked)
 
          Case GestioneCatalogoStruttura.TipoComboDropDown.Codice
-            ' Rows added in the grid have no Codice. Each gets its position in the table as code:
-            ' a third row without one gets 3. The counter advances on every row, coded or not,
-            ' deleted rows (kept as Deleted after the AcceptChanges of A -> Z) included.
-            Dim Codice As Long = 1
+            ' Rows added in the grid have no Codice. Each gets the greatest code plus its position
+            ' in the table, so no two values share a code: with values coded 1 and 3, a third row
+            ' without one gets 6. The counter advances on every row, coded or not, deleted rows
+            ' (kept as Deleted after the AcceptChanges of A -> Z) included.
+            Dim Codice As Long = Val(dtValoriCombo.Compute("MAX(Codice)", String.Empty).ToString) + 1
             For Each drTemp As DataRow In dtValoriCombo.Rows
                If drTemp.RowState <> DataRowState.Deleted AndAlso drTemp.Item("Codice") Is DBNull.Value Then
                   drTemp.Item("Codice") = Codice

@@ -93,9 +93,9 @@ Public Class Template
                 ' whatever its case.
                 If Not scelta.ToUpper.Contains("DEFINIZIONECAMPI") Then
                     ' Strips folder and extension from the full path, so "...\Fattura.docx"
-                    ' becomes "Fattura".
+                    ' becomes "Fattura" and a name with no extension stays as it is.
                     scelta = scelta.Substring(scelta.LastIndexOf(Path.DirectorySeparatorChar) + 1)
-                    scelta = scelta.Substring(0, scelta.LastIndexOf("."))
+                    scelta = Path.GetFileNameWithoutExtension(scelta)
                     .Items.Add(scelta)
                 End If
             Next

@@ -64,16 +64,17 @@ Public Class LavoriTest
    Public Sub Modello_SceltoAllAvvio_ElencaIModelliESiPosaSullaBase()
       Using Prova As New Banco
          ScriviStruttura(Path.Combine(Prova.Dati, "Templates", "Libri"), "Titolo")
+         File.WriteAllText(Path.Combine(Prova.Dati, "Templates", "LEGGIMI"), "")
          Dim Scelte As List(Of String) = Nothing
          Prova.Dialogo(Of Template)(Sub(Dialogo)
                                        Dim Lista As MyComboBox = Banco.Campo(Dialogo, "cmbTemplate")
                                        Scelte = Lista.Items.Cast(Of Object).Select(Function(v) v.ToString).ToList
-                                       Lista.SelectedIndex = 1
+                                       Lista.SelectedIndex = Lista.Items.IndexOf("Libri")
                                        Prova.Clic(Dialogo, "btnOK")
                                     End Sub)
          Dim Schermo As Configura = Prova.Avvia()
          Dim Griglia As MyDataGrid = Banco.Campo(Schermo, "gridCampi")
-         Assert.Equal({"", "Libri"}, Scelte.Select(Function(s) If(s.StartsWith("("), "", s)))
+         Assert.Equal({"", "LEGGIMI", "Libri"}, Scelte.Select(Function(s) If(s.StartsWith("("), "", s)).OrderBy(Function(s) s, StringComparer.Ordinal))
          Assert.Equal(30, Griglia.RowCount)
          Assert.Equal("Titolo", DirectCast(Banco.Campo(Schermo, "gridCampi_colNome"), MyDataGridTextColumn).Text)
       End Using

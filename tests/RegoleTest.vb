@@ -56,6 +56,28 @@ Public Class RegoleTest
       End Using
    End Sub
 
+   ''' <summary>After another catalogue (its text cut to 4) was saved in the session, 50 down to 8 is compared with this catalogue's own 50.</summary>
+   <Fact>
+   Public Sub Testo_DopoUnAltroCatalogo_ConfrontaColProprioLimite()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Campo(Schermo, 0, "Titolo", "TESTO")
+         Impostazioni(Prova, Schermo, 0, Sub(f) Casella(f, "txtCaratteriMax").Text = "4")
+         Casella(Schermo, "txtCatalogo").Text = "Corto"
+         Prova.Rispondi("OK")
+         Prova.Clic(Schermo, "tlbBtnSalva")
+         Prova.Clic(Schermo, "tlbBtnNuovo")
+         Campo(Schermo, 0, "Titolo", "TESTO")
+         Casella(Schermo, "txtCatalogo").Text = Nome
+         Prova.Rispondi("OK")
+         Prova.Clic(Schermo, "tlbBtnSalva")
+         Scrivi(Path.Combine(Prova.Dati, Nome, "A001.xml"), Articoli({"abcdefghij"}))
+         Impostazioni(Prova, Schermo, 0, Sub(f) Casella(f, "txtCaratteriMax").Text = "8")
+         SalvaModifiche(Prova, Schermo)
+         Assert.Equal("abcdefgh", Articolo(Prova).Rows(0)("C1"))
+      End Using
+   End Sub
+
    <Fact>
    Public Sub Numero_LimitiAbbassati_ArrotondaELimitaIValori()
       Using Prova As New Banco
@@ -113,16 +135,19 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ''' <summary>A sub-field added to a table field gets its column in the table files under Tabelle.</summary>
+   ''' <summary>A sub-field added to a table field gets its column in that table's file under Tabelle, and only there.</summary>
    <Fact>
    Public Sub Tabella_SottocampoAggiunto_ColonnaNeiFileTabelle()
       Using Prova As New Banco
-         Dim Schermo As Configura = ConDati(Prova, Articoli({"x"}), ("Titolo", "TESTO"), ("Prestiti", "TABELLA"))
-         Dim FileTabella As String = Path.Combine(Prova.Dati, Nome, "Tabelle", "T2_A001.xml")
+         Dim Schermo As Configura = ConDati(Prova, Articoli({"x"}), ("Titolo", "TESTO"), ("Prestiti", "TABELLA"), ("Soci", "TABELLA"))
+         Dim FileTabella As String = Path.Combine(Prova.Dati, Nome, "Tabelle", "T2.xml")
+         Dim AltraTabella As String = Path.Combine(Prova.Dati, Nome, "Tabelle", "T3.xml")
          Scrivi(FileTabella, Testi("Righe", "Articolo", "A001"))
+         Scrivi(AltraTabella, Testi("Righe", "Articolo", "A001"))
          Impostazioni(Prova, Schermo, 1, Sub(f) Sottocampo(f, 0, "Anno", "NUMERO"))
          SalvaModifiche(Prova, Schermo)
          Assert.Equal(GetType(Double), Leggi(FileTabella).Columns("C1").DataType)
+         Assert.False(Leggi(AltraTabella).Columns.Contains("C1"))
       End Using
    End Sub
 
@@ -267,17 +292,57 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ''' <summary>After A -> Z a value deleted in the grid stays in the working table as Deleted: OK drops it and keeps the others.</summary>
+   ''' <summary>Stored sub-fields coded 1 and 3: the rows added below them take new codes, so a sub-field named there keeps a definition of its own.</summary>
    <Fact>
-   Public Sub ListaValori_AZPoiCancellato_OKTieneGliAltri()
+   Public Sub Tabella_CodiciConUnVuoto_LeRigheNuoveNonLiRiusano()
+      Using Prova As New Banco
+         Dim Sottocampi As New DataTable("C1")
+         Call New CataloghiStruttura().GeneraCampiStandard(Sottocampi, "TABELLA")
+         Sottocampi.Rows.Add(1, "Data", "DATA", False)
+         Sottocampi.Rows.Add(3, "Persona", "TESTO", False)
+         Dim Schermo As Configura = AvviaConModello(Prova, {Sottocampi}, (1, 1, "Prestiti", "TABELLA"))
+         Impostazioni(Prova, Schermo, 0, Sub(f) Sottocampo(f, 2, "Luogo", "NUMERO"))
+         Assert.Equal({"1 Data", "3 Persona", "4 Luogo"}, Definizione(Schermo, "C1").Rows.Cast(Of DataRow).Select(Function(r) r("Codice").ToString & " " & r("Descrizione").ToString))
+         Assert.True(Definizione(Schermo, "C1T4").Columns.Contains("ValoreMax"))
+      End Using
+   End Sub
+
+   ''' <summary>
+   ''' A value deleted in the grid, after A -> Z (the row stays in the working table as Deleted) or
+   ''' not (the row goes), and another added: OK keeps the others, and the new value takes a code
+   ''' that no other value has.
+   ''' </summary>
+   <Theory>
+   <InlineData(True, "Blues Jazz Rock")>
+   <InlineData(False, "Blues Pop Rock")>
+   Public Sub ListaValori_CancellatoEAggiunto_OKTieneGliAltriConCodiciDiversi(AZ As Boolean, Attesi As String)
       Using Prova As New Banco
          Dim Schermo As Configura = AvviaConModello(Prova, {Lista("Rock", "Jazz", "Pop")}, (1, 1, "Genere", "COMBO DROPDOWN"))
          Impostazioni(Prova, Schermo, 0, Sub(f)
-                                            Prova.Clic(f, "btnOrdineAlfabetico")
+                                            If AZ Then Prova.Clic(f, "btnOrdineAlfabetico")
                                             DirectCast(Griglia(f), DataGridView).Rows(1).Selected = True
                                             Banco.Chiama(Griglia(f), "ProcessDeleteKey", Keys.Delete)
+                                            Valori(f, "Blues")
                                          End Sub)
-         Assert.Equal({"Jazz", "Rock"}, ValoriScritti(Schermo, "C1"))
+         Assert.Equal(Attesi, String.Join(" ", ValoriScritti(Schermo, "C1").OrderBy(Function(v) v)))
+         Assert.Equal(3, Definizione(Schermo, "C1").Rows.Cast(Of DataRow).Select(Function(r) r("Codice").ToString).Distinct.Count)
+      End Using
+   End Sub
+
+   ''' <summary>A text field while a field is of the OpenLibrary type: the web field stands above OK and is written.</summary>
+   <Fact>
+   Public Sub Testo_ConOpenLibrary_CampoWebSopraIBottoni()
+      Using Prova As New Banco
+         Dim Schermo As Configura = Prova.Avvia()
+         Campo(Schermo, 0, "Titolo", "TESTO")
+         Campo(Schermo, 1, "Libro", "OPENLIBRARY")
+         Dim Sotto As Boolean
+         Impostazioni(Prova, Schermo, 0, Sub(f)
+                                            Casella(f, "txtWebCampo").Text = "title"
+                                            Sotto = Casella(f, "btnOK").Top >= Casella(f, "txtWebCampo").Parent.Bottom
+                                         End Sub)
+         Assert.True(Sotto)
+         Assert.Equal("title", Definizione(Schermo, "C1").Rows(0)("WebCampo"))
       End Using
    End Sub
 
