@@ -1453,9 +1453,10 @@ Public Class Configura
                 Me.Cursor = Cursors.Default
 
             Case "ELIMINA"
-                ' An empty name stops here without asking. Both confirmations default to No. The
-                ' data folder, the catalogue file and its definition file are then deleted.
-                If txtCatalogo.Text.Trim.Length = 0 OrElse MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Questo_eliminera_archivio) & " '" & txtCatalogo.Text.Trim & "'" & Environment.NewLine & ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Eliminare_catalogo_), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.No Then Exit Sub
+                ' An empty name, or the name of a new catalogue not saved yet, stops here without
+                ' asking. Both confirmations default to No. The data folder, the catalogue file and
+                ' its definition file are then deleted.
+                If txtCatalogo.Text.Trim.Length = 0 OrElse txtCatalogo.Enabled OrElse MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Questo_eliminera_archivio) & " '" & txtCatalogo.Text.Trim & "'" & Environment.NewLine & ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Eliminare_catalogo_), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.No Then Exit Sub
                 If MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Operazione_implica_completa_cancellazione) & Environment.NewLine & ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Sicuro_eliminare_archivio), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.No Then Exit Sub
                 Me.Cursor = Cursors.WaitCursor
                 FunzioniFiles.Directory.Delete(ConfigurazioniSoftware.PercorsoFilesDB & txtCatalogo.Text)

@@ -248,6 +248,16 @@ Public Class LavoriTest
          CreaCatalogo(Prova, "Monete")
          ScriviVoce(Prova, "Monete", "A001.xml", "C1", "Aureo")
          Dim Schermo As Configura = Apri(Prova, 0)
+         ' A new catalogue, not saved, under the name on file: nothing is asked or deleted.
+         Prova.Clic(Schermo, "tlbBtnNuovo")
+         DirectCast(Banco.Campo(Schermo, "txtCatalogo"), Control).Text = "Monete"
+         Prova.Rispondi("Yes")
+         Prova.Rispondi("Yes")
+         Prova.Clic(Schermo, "tlbBtnElimina")
+         Assert.Equal(2, Prova.Risposte.Count)
+         Assert.True(Directory.Exists(Path.Combine(Prova.Dati, "Monete")))
+         Prova.Risposte.Clear()
+         Schermo = Apri(Prova, 0)
          Prova.Rispondi("Yes")
          Prova.Rispondi("Yes")
          Prova.Clic(Schermo, "tlbBtnElimina")
