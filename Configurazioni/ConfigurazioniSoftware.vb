@@ -132,7 +132,7 @@ Public Class ConfigurazioniSoftware
 
    ''' <summary>
    ''' The standard settings of a screen: its keys reach the form first (KeyPreview), it keeps its
-   ''' size and is placed by CenterToActiveScreen. The second argument is not used by the screens.
+   ''' size and is placed by CenterToScreen. The second argument is not used by the screens.
    ''' </summary>
    Public Sub DefinizioneObjStd(ByVal Form As Form, ByVal Parametri As String)
       With Form

@@ -31,43 +31,22 @@ Public Class MyForm
    End Sub
 
    ''' <summary>
-   ''' Centres the form in the working area of the monitor the user is on; a form taller than the
-   ''' area starts at its top.
-   ''' </summary>
-   Public Sub CenterToActiveScreen()
-      Dim Area As Rectangle = MyUiScale.ActiveMonitor.WorkingArea
-      Me.StartPosition = FormStartPosition.Manual
-      Me.Location = New Point(Area.Left + Math.Max(0, (Area.Width - Me.Width) \ 2), Area.Top + Math.Max(0, (Area.Height - Me.Height) \ 2))
-   End Sub
-
-   ''' <summary>
-   ''' How many pixels a form of the given height runs past the working area of the active
+   ''' How many pixels a form of the given height runs past the working area of the primary
    ''' monitor; 0 when it fits.
    ''' </summary>
    Public Function HeightOverWorkingArea(ByVal Altezza As Integer) As Integer
-      Return Math.Max(0, Altezza - MyUiScale.ActiveMonitor.WorkingArea.Height)
+      Return Math.Max(0, Altezza - Screen.PrimaryScreen.WorkingArea.Height)
    End Function
 
 End Class
 
 ''' <summary>
-''' The monitor the screens are laid out on: the one under the mouse pointer.
-''' </summary>
-Public Class MyUiScale
-   Public Shared ReadOnly Property ActiveMonitor As Screen
-      Get
-         Return Screen.FromPoint(Cursor.Position)
-      End Get
-   End Property
-End Class
-
-''' <summary>
-''' Shared layout values: the scale factors of the active monitor against the 1920 x 1080 screen
+''' Shared layout values: the scale factors of the primary monitor against the 1920 x 1080 screen
 ''' the pixel sizes in the screens were made for, and the input that has the focus.
 ''' </summary>
 Public Class MyObjDefinition
-   Public Shared MyGlobalScreen_Width_FattoreMoltiplicativo As Double = MyUiScale.ActiveMonitor.Bounds.Width / 1920
-   Public Shared MyGlobalScreen_Height_FattoreMoltiplicativo As Double = MyUiScale.ActiveMonitor.Bounds.Height / 1080
+   Public Shared MyGlobalScreen_Width_FattoreMoltiplicativo As Double = Screen.PrimaryScreen.Bounds.Width / 1920
+   Public Shared MyGlobalScreen_Height_FattoreMoltiplicativo As Double = Screen.PrimaryScreen.Bounds.Height / 1080
    Public Shared ReadOnly objActiveControl As New OggettoAttivo
 
    ''' <summary>

@@ -182,7 +182,7 @@ Public Class Configura
             .IndiceDescrizione = GenericheDescrizione.Mostra_Colonna_ID
             .PosizioneRiga = chkShowID.PosizioneRiga
             .AutoSize = False
-            .Width = MyUiScale.ActiveMonitor.Bounds.Width * 0.3
+            .Width = My.Computer.Screen.Bounds.Width * 0.3
         End With
         Me.Controls.Add(lblShowID)
 
@@ -441,7 +441,7 @@ Public Class Configura
             ' 800 wide, 8 items and a height of 48, the left edge is (800 - 384) / 2 = 208.
             .MenuBarTab.DesiredLocation = New System.Drawing.PointF(CInt((Me.Width - .MaximumSize.Height * .MenuBarTab.Items.Count) / 2), .Location.Y)
         End With
-        CenterToActiveScreen()
+        CenterToScreen()
     End Sub
 
     ''' <summary>
@@ -465,7 +465,7 @@ Public Class Configura
             .IndiceDescrizione = GenericheDescrizione.Nome
             .DataField = "Descrizione"
             .Allineamento = MyDataGridTextColumn.valAllineamento.Centro
-            .Width = MyUiScale.ActiveMonitor.Bounds.Width * 0.3
+            .Width = My.Computer.Screen.Bounds.Width * 0.3
         End With
         '------------------------------
         'CARATTERISTICHE------------------
@@ -475,7 +475,7 @@ Public Class Configura
             .Allineamento = MyDataGridTextColumn.valAllineamento.Destra
             .ButtonStyle = True
             .Locked = True
-            .Width = MyUiScale.ActiveMonitor.Bounds.Width * 0.1
+            .Width = My.Computer.Screen.Bounds.Width * 0.1
         End With
         '------------------------------
         'CANCELLA------------------

@@ -238,8 +238,8 @@ Public Class DefinizioneCampo
                   .PosizioneRiga = lblWebCampo.PosizioneRiga
                   .PosizioneColonna = lblWebCampo.PosizioneColonna + 1
                   .DataField = "WebCampo"
-                  ' 15% of the active monitor's width: 288 pixels on a 1920-pixel screen.
-                  .Width = MyUiScale.ActiveMonitor.Bounds.Width * 0.15
+                  ' 15% of the screen's width: 288 pixels on a 1920-pixel screen.
+                  .Width = My.Computer.Screen.Bounds.Width * 0.15
                   If GestioneCatalogoStruttura.dtDefinizioniCampo.ContainsKey(CampoCodice) = True Then
                      If GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Columns.Contains(.DataField) = True Then
                         .Text = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0).Item(.DataField).ToString
@@ -487,7 +487,7 @@ Public Class DefinizioneCampo
       tlbStandard.ToolTip.Left = Me.Width - tlbStandard.ToolTip.Width
       tlbStandard.ToolTip.Height = tlbStandard.Height
 
-      CenterToActiveScreen()
+      CenterToScreen()
    End Sub
 
    '==============================================================================================================

@@ -178,7 +178,7 @@ Public Class Template
         tlbStandard.ToolTip.Height = tlbStandard.Height
 
         ' Centratura Form
-        CenterToActiveScreen()
+        CenterToScreen()
 
 
     End Sub

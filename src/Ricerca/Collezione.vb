@@ -163,7 +163,7 @@ Namespace Ricerca
             End If
 
             ' Centratura Form
-            CenterToActiveScreen()
+            CenterToScreen()
         End Sub
 
 #End Region
