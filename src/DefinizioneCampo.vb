@@ -83,7 +83,7 @@ Public Class DefinizioneCampo
       End With
 
       With tlbBtnHelp
-         .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
+         .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
          .Image = ConfigurazioniSoftware.ToolbarImageList.Item("HELP")
       End With
       tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)
@@ -109,7 +109,7 @@ Public Class DefinizioneCampo
       End With
 
       With lblTipo
-         .IndiceDescrizione = 25 'Tipo
+         .IndiceDescrizione = GenericheDescrizione.Tipo
          .PosizioneRiga = lblCampo.PosizioneRiga + 1
          .PosizioneColonna = lblCampo.PosizioneColonna
          Me.Controls.Add(lblTipo)
@@ -362,7 +362,7 @@ Public Class DefinizioneCampo
             DefinizioneGrid_Combo()
          Case GestioneCatalogoStruttura.TipoTabella.Codice
             With lblGrid
-               .IndiceDescrizione = 51 'Campi
+               .IndiceDescrizione = GenericheDescrizione.Campi
                .PosizioneRiga = lblTipo.PosizioneRiga + 1
                .PosizioneColonna = lblCampo.PosizioneColonna
                Me.Controls.Add(lblGrid)
@@ -373,7 +373,7 @@ Public Class DefinizioneCampo
 
       btnOK.IndiceDescrizione = 46
       Me.Controls.Add(btnOK)
-      btnAnnulla.IndiceDescrizione = 9
+      btnAnnulla.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
       Me.Controls.Add(btnAnnulla)
       '****************************************************
 
@@ -603,13 +603,13 @@ Public Class DefinizioneCampo
          .Visibile = False
       End With
       With gridCampo_Tabella_colDescrizione
-         .IndiceDescrizione = 52 'Nome campo
+         .IndiceDescrizione = GenericheDescrizione.Nome
          .DataField = "Descrizione"
          .Allineamento = MyDataGridTextColumn.valAllineamento.Sinistra
          .Width = 300 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo
       End With
       With gridCampo_Tabella_colCaratteristiche
-         .IndiceDescrizione = 26
+         .IndiceDescrizione = GenericheDescrizione.Caratteristiche
          .Allineamento = MyDataGridTextColumn.valAllineamento.Centro
          .ButtonStyle = True
          .Locked = True
@@ -638,31 +638,31 @@ Public Class DefinizioneCampo
 
       With c1ValoreTesto
          .Value = GestioneCatalogoStruttura.TipoTesto.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(27) 'Testo
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Testo)
       End With
       With c1ValoreNumero
          .Value = GestioneCatalogoStruttura.TipoNumero.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(56) 'Numero
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Numero)
       End With
       With c1ValoreData
          .Value = GestioneCatalogoStruttura.TipoData.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(21) 'Data
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Data)
       End With
       With c1ValoreCombo
          .Value = GestioneCatalogoStruttura.TipoCombo.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(39) 'Combo
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Combo)
       End With
       With c1ValoreComboDropDown
          .Value = GestioneCatalogoStruttura.TipoComboDropDown.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(28) 'Combo drop down
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.ComboDropDown)
       End With
       With c1ValoreCheck
          .Value = GestioneCatalogoStruttura.TipoCheck.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(29) 'Check
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Check)
       End With
       With c1ValoreFile
          .Value = GestioneCatalogoStruttura.TipoFile.Codice
-         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(760) 'File
+         .DisplayValue = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.File)
       End With
       With gridCampo_Tabella_colTipo
          .IndiceDescrizione = 53 'Tipo
@@ -818,7 +818,7 @@ Public Class DefinizioneCampo
 
       ' Settings cannot be opened for a row without a name.
       If gridCampo_Tabella_colDescrizione.Text.Trim.Length = 0 OrElse gridCampo_Tabella_colDescrizione.Text Is DBNull.Value Then
-         MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(103), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
+         MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Definire_il_nome_del_Campo), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
       Else
          If e.Column.DataColumn Is gridCampo_Tabella_colOrdine Then
             ' Only one sub-field may carry the Ordina flag. The row that held it is cleared before

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Indici delle descrizioni (Descrizioni.xml) usate da Configura. Dove DefinizioneCampo o
-''' Template passano gia' un numero con lo stesso significato, il membro ha quel numero; gli
+''' Indici delle descrizioni (Descrizioni.xml) usate da Configura e DefinizioneCampo. Un membro
+''' che DefinizioneCampo usa con lo stesso significato ha il numero di quella descrizione; gli
 ''' altri partono da 900, nell'ordine in cui Configura li usa.
 ''' </summary>
 Public Enum GenericheDescrizione

@@ -60,7 +60,7 @@ Public Class Template
         'inizializzazione barra toolbar  
         With tlbBtnHelp
             .ToolTipText =
-                ConfigurazioniSoftware.DescrizioniInLingua(3) &
+                ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) &
                 " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
             .Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         End With
@@ -108,7 +108,7 @@ Public Class Template
 
         Me.Controls.Add(cmbTemplate)
 
-        btnAnnulla.IndiceDescrizione = 9
+        btnAnnulla.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
         Me.Controls.Add(btnAnnulla)
 
         btnOK.IndiceDescrizione = 49

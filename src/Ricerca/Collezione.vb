@@ -121,7 +121,7 @@ Namespace Ricerca
             End With
             Me.Controls.Add(btnNuovo)
 
-            btnAnnulla.IndiceDescrizione = 9
+            btnAnnulla.IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
             Me.Controls.Add(btnAnnulla)
 
             btnOK.IndiceDescrizione = 49
