@@ -62,10 +62,8 @@ Public Class Configura
         '---------------------
         'Comandi barra menu
         '---------------------
-        Dim ConfigurazioniSw_Temp As Configurazioni.ConfigurazioniSoftware
-        ConfigurazioniSw_Temp = MyBase.ConfigurazioniSoftware
-        ConfigurazioniSw_Temp.DefinizioneObjStd(Me, "")
-        Me.Text = ConfigurazioniSw_Temp.DescrizioniInLingua(GenericheDescrizione.Configura_archivio)
+        ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
+        Me.Text = ConfigurazioniSoftware.DescrizioniInLingua(GenericheDescrizione.Configura_archivio)
 
         tlbBtnHelp.ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
         tlbBtnHelp.Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
@@ -495,8 +493,7 @@ Public Class Configura
             .AllowAddNew = False
             .AllowDelete = False
             .HScrollBar.Style = C1.Win.C1TrueDBGrid.ScrollBarStyleEnum.Automatic
-            .MaxRow = 35
-            If .MaxRow > 30 Then .MaxRow = 30
+            .MaxRow = 30
             .Columns.Add(gridCampi_colCodice)
             .Columns.Add(gridCampi_colOrdine)
             .Columns.Add(gridCampi_colNome)

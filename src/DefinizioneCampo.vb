@@ -496,7 +496,6 @@ Public Class DefinizioneCampo
    Private Sub DefinizioneGrid_Combo()
       Dim x As Integer
       Dim dr As DataRow
-      Dim dc As DataColumnCollection
 
       '******** Colonne della griglia ********
       With gridCampo_Combo_colCodice
@@ -527,11 +526,9 @@ Public Class DefinizioneCampo
          ' Copies the column names, types and values into a separate table, so Cancel leaves the
          ' stored values untouched.
          With dtValoriCombo
-            dc = .Columns
             For Each dctemp As DataColumn In Definizioni(CampoCodice).Columns
-               dc.Add(dctemp.ToString, dctemp.DataType)
+               .Columns.Add(dctemp.ToString, dctemp.DataType)
             Next
-            dc = Nothing
 
             For Each drTemp As DataRow In Definizioni(CampoCodice).Rows
                dr = .Rows.Add()
@@ -596,7 +593,6 @@ Public Class DefinizioneCampo
       Dim c1ValoreFile As New C1.Win.C1TrueDBGrid.ValueItem
       Dim Riga As Integer
       Dim dr As DataRow
-      Dim dc As DataColumnCollection
 
       With gridCampo_Tabella_colCodice
          .DataField = "Codice"
@@ -699,11 +695,9 @@ Public Class DefinizioneCampo
 
       '******** TRASCRIVO IL CONTENUTO DEL CAMPO SELEZIONATO IN UNA DATATABLE LOCALE ********
       With dtCampiTabella
-         dc = .Columns
          For Each dctemp As DataColumn In GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Columns
-            dc.Add(dctemp.ToString, dctemp.DataType)
+            .Columns.Add(dctemp.ToString, dctemp.DataType)
          Next
-         dc = Nothing
 
          Dim IndiceRiga As Integer = 0
          '******** GENERAZIONE RIGHE PRESENTI ********
@@ -721,11 +715,9 @@ Public Class DefinizioneCampo
             If GestioneCatalogoStruttura.dtDefinizioniCampo.ContainsKey(CodiceTemporaneo) = True Then
                TabellaTemporanea = New DataTable
                With TabellaTemporanea
-                  dc = .Columns
                   For Each dctemp As DataColumn In GestioneCatalogoStruttura.dtDefinizioniCampo(CodiceTemporaneo).Columns
-                     dc.Add(dctemp.ToString, dctemp.DataType)
+                     .Columns.Add(dctemp.ToString, dctemp.DataType)
                   Next
-                  dc = Nothing
 
                   Dim drTabTemp As DataRow
                   For Each drTemp_Scorri As DataRow In GestioneCatalogoStruttura.dtDefinizioniCampo(CodiceTemporaneo).Rows
@@ -883,7 +875,7 @@ Public Class DefinizioneCampo
    End Sub
 
    Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-      Dim drOldComboValues As DataRow
+      Dim drDefinizione As DataRow
       Dim TemporaneoTable As DataTable
 
       Select Case CampoTipoCodice
@@ -901,9 +893,9 @@ Public Class DefinizioneCampo
                ' An entry that exists but has no rows gets one, because every value is written to
                ' row 0.
                If dtDefinizioniCampo_Tabella(CampoCodice).Rows.Count > 0 Then
-                  drOldComboValues = dtDefinizioniCampo_Tabella(CampoCodice).Rows(0)
+                  drDefinizione = dtDefinizioniCampo_Tabella(CampoCodice).Rows(0)
                Else
-                  drOldComboValues = dtDefinizioniCampo_Tabella(CampoCodice).Rows.Add()
+                  drDefinizione = dtDefinizioniCampo_Tabella(CampoCodice).Rows.Add()
                End If
             Else
                With GestioneCatalogoStruttura.dtDefinizioniCampo
@@ -922,22 +914,22 @@ Public Class DefinizioneCampo
                   End If
                End With
 
-               drOldComboValues = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0)
+               drDefinizione = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0)
 
                ' WebCampo is written only when the web lookup is offered. Otherwise the stored
                ' value is left unchanged.
                If HasSearchFromWeb = True Then
-                  drOldComboValues.Item("WebCampo") = txtWebCampo.Text
+                  drDefinizione.Item("WebCampo") = txtWebCampo.Text
                End If
             End If
-            drOldComboValues.Item("CaratteriMax") = txtCaratteriMax.Text
-            drOldComboValues.Item("NoDigit") = chkNascondiDigitazione.Checked
+            drDefinizione.Item("CaratteriMax") = txtCaratteriMax.Text
+            drDefinizione.Item("NoDigit") = chkNascondiDigitazione.Checked
 
             ' Row count and no-duplicates are shown only for top-level text fields, so only that
             ' caller writes them.
             If FormChiamante = "CONFIGURA_CAMPI" Then
-               drOldComboValues.Item("RigheMax") = txtRigheMax.Text
-               drOldComboValues.Item("NoDuplicati") = chkNonConsentireDublicati.Checked
+               drDefinizione.Item("RigheMax") = txtRigheMax.Text
+               drDefinizione.Item("NoDuplicati") = chkNonConsentireDublicati.Checked
             End If
 
          Case GestioneCatalogoStruttura.TipoNumero.Codice
@@ -955,7 +947,7 @@ Public Class DefinizioneCampo
                   End If
                End With
                ' This branch expects the entry to hold at least one row already.
-               drOldComboValues = dtDefinizioniCampo_Tabella(CampoCodice).Rows(0)
+               drDefinizione = dtDefinizioniCampo_Tabella(CampoCodice).Rows(0)
             Else
                With GestioneCatalogoStruttura.dtDefinizioniCampo
                   If .ContainsKey(CampoCodice) = False Then
@@ -976,19 +968,19 @@ Public Class DefinizioneCampo
                   End If
                End With
 
-               drOldComboValues = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0)
+               drDefinizione = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0)
                ' Show-total exists only for top-level numeric fields.
-               drOldComboValues.Item("ShowTotal") = CBool(chkMostraTotale.Checked)
+               drDefinizione.Item("ShowTotal") = chkMostraTotale.Checked
 
                If HasSearchFromWeb = True Then
-                  drOldComboValues.Item("WebCampo") = txtWebCampo.Text
+                  drDefinizione.Item("WebCampo") = txtWebCampo.Text
                End If
             End If
 
-            drOldComboValues.Item("ValoreMax") = txtValoreMax.Text
-            drOldComboValues.Item("DecimaliMax") = txtDecimaliMax.Text
-            drOldComboValues.Item("NoDuplicati") = CBool(chkNonConsentireDublicati.Checked)
-            drOldComboValues.Item("NoDigit") = CBool(chkNascondiDigitazione.Checked)
+            drDefinizione.Item("ValoreMax") = txtValoreMax.Text
+            drDefinizione.Item("DecimaliMax") = txtDecimaliMax.Text
+            drDefinizione.Item("NoDuplicati") = chkNonConsentireDublicati.Checked
+            drDefinizione.Item("NoDigit") = chkNascondiDigitazione.Checked
 
          Case GestioneCatalogoStruttura.TipoCombo.Codice
             If FormChiamante = "TABELLA_CAMPI" Then
@@ -1004,7 +996,7 @@ Public Class DefinizioneCampo
                      .Item(CampoCodice).Columns.Add("NoDigit", GetType(Boolean))
                   End If
                End With
-               drOldComboValues = dtDefinizioniCampo_Tabella(CampoCodice).Rows(0)
+               drDefinizione = dtDefinizioniCampo_Tabella(CampoCodice).Rows(0)
             Else
                With GestioneCatalogoStruttura.dtDefinizioniCampo
                   If .ContainsKey(CampoCodice) = False Then
@@ -1022,15 +1014,15 @@ Public Class DefinizioneCampo
                   End If
                End With
 
-               drOldComboValues = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0)
+               drDefinizione = GestioneCatalogoStruttura.dtDefinizioniCampo(CampoCodice).Rows(0)
 
                If HasSearchFromWeb = True Then
-                  drOldComboValues.Item("WebCampo") = txtWebCampo.Text
+                  drDefinizione.Item("WebCampo") = txtWebCampo.Text
                End If
             End If
-            drOldComboValues.Item("CaratteriMax") = txtCaratteriMax.Text
-            drOldComboValues.Item("NoDuplicati") = CBool(chkNonConsentireDublicati.Checked)
-            drOldComboValues.Item("NoDigit") = CBool(chkNascondiDigitazione.Checked)
+            drDefinizione.Item("CaratteriMax") = txtCaratteriMax.Text
+            drDefinizione.Item("NoDuplicati") = chkNonConsentireDublicati.Checked
+            drDefinizione.Item("NoDigit") = chkNascondiDigitazione.Checked
 
          Case GestioneCatalogoStruttura.TipoComboDropDown.Codice
             ' Rows added in the grid have no Codice. Each gets the greatest code plus its position
@@ -1045,14 +1037,11 @@ Public Class DefinizioneCampo
                Codice = Codice + 1
             Next
 
-            Dim dc As DataColumnCollection
             TemporaneoTable = New DataTable
             With TemporaneoTable
-               dc = .Columns
                For Each dctemp As DataColumn In dtValoriCombo.Columns
-                  dc.Add(dctemp.ToString, dctemp.DataType)
+                  .Columns.Add(dctemp.ToString, dctemp.DataType)
                Next
-               dc = Nothing
 
                Dim drTemp As DataRow
                ' Copies through the view, so the saved rows follow the order shown on screen.
@@ -1132,12 +1121,10 @@ Public Class DefinizioneCampo
    End Sub
 
    Private Sub btnOrdine_Click(sender As Object, e As EventArgs)
-      Dim drTemp As DataView
       Dim x As Integer
       Dim RigaCursore As Integer
 
-      drTemp = dvValoriCombo
-      If drTemp.Count <> 0 Then
+      If dvValoriCombo.Count <> 0 Then
          '****** Rimetto l'ordine a monte delle eventuali modifiche fatte
          x = 1
          For Each drTempInterno As DataRowView In dvValoriCombo
@@ -1147,7 +1134,7 @@ Public Class DefinizioneCampo
 
          Dim Ordine(1) As Integer
          ' Position of the selected row before the cursor moves.
-         Ordine(0) = CInt(drTemp.Item(gridCampo.Row).Item("Ordine"))
+         Ordine(0) = CInt(dvValoriCombo.Item(gridCampo.Row).Item("Ordine"))
          ' Nothing moves past either end. The first row cannot go up and the last cannot go down.
          If sender Is btnOrdineUP Then
             If gridCampo.Row = 0 Then
@@ -1162,7 +1149,7 @@ Public Class DefinizioneCampo
 
             gridCampo.MoveNext()
          End If
-         Ordine(1) = CInt(drTemp.Item(gridCampo.Row).Item("Ordine"))
+         Ordine(1) = CInt(dvValoriCombo.Item(gridCampo.Row).Item("Ordine"))
 
          ' Swaps the two positions using 0 as a temporary marker, which is never a real position
          ' because numbering starts at 1. Moving the row at 3 up: 3 becomes 0, 2 becomes 3, then 0
@@ -1186,7 +1173,7 @@ Public Class DefinizioneCampo
             End If
          Next
          ' Reassigning Sort makes the view show the swapped order.
-         drTemp.Sort = "Ordine"
+         dvValoriCombo.Sort = "Ordine"
 
          '****** Questo codice serve per riposizionare il cursore
          gridCampo.MoveLast()
@@ -1200,7 +1187,6 @@ Public Class DefinizioneCampo
             End If
             RigaCursore = RigaCursore + 1
          Next
-         drTemp = Nothing
       End If
    End Sub
 
