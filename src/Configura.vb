@@ -1496,11 +1496,11 @@ Public Class Configura
     ''' Rewrites one XML data file so that column NomeCampo matches a field's new structure. An
     ''' empty Struttura with EliminaCampo True drops the column. EliminaCampo False adds the column
     ''' without filling it. EliminaCampo True with a type rebuilds the column and converts every
-    ''' stored value. dtArchivio is the field's definition table, read for CaratteriMax,
+    ''' stored value. dtDefinizione is the field's definition table, read for CaratteriMax,
     ''' DecimaliMax, ValoreMax or the list of Valore entries. The file is written back in every
     ''' case, even when nothing changed.
     ''' </summary>
-    Private Sub RidefinisciCampo(ByVal NomeFile As String, ByVal NomeCampo As String, ByVal EliminaCampo As Boolean, Optional ByVal Struttura As String = "", Optional ByVal dtArchivio As DataTable = Nothing)
+    Private Sub RidefinisciCampo(ByVal NomeFile As String, ByVal NomeCampo As String, ByVal EliminaCampo As Boolean, Optional ByVal Struttura As String = "", Optional ByVal dtDefinizione As DataTable = Nothing)
         Dim Ds_Archivio As New DataSet
         ' Only the first table of the data file is altered; it holds the items.
         Ds_Archivio.ReadXml(NomeFile)
@@ -1557,36 +1557,36 @@ Public Class Configura
                 Select Case Struttura
                     Case GestioneCatalogoStruttura.TipoTesto.Codice
                         Dt_Archivio.Columns.Add(NomeCampo, GetType(System.String))
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
                             ' Boolean and DateTime sources and nulls become an empty string rather
                             ' than "True" or a date text. Values longer than CaratteriMax are cut:
                             ' a 40-character value with CaratteriMax 30 keeps its first 30
-                            ' characters. The cut is applied only when dtArchivio has rows.
-                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowCatalogo("@@@") Is DBNull.Value Then
-                                RowCatalogo(NomeCampo) = String.Empty
+                            ' characters. The cut is applied only when dtDefinizione has rows.
+                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowArchivio("@@@") Is DBNull.Value Then
+                                RowArchivio(NomeCampo) = String.Empty
                             ElseIf Dt_Archivio.Columns("@@@").DataType Is GetType(System.DateTime) Then
-                                RowCatalogo(NomeCampo) = String.Empty
+                                RowArchivio(NomeCampo) = String.Empty
                             Else
-                                RowCatalogo(NomeCampo) = RowCatalogo("@@@").ToString
-                                If dtArchivio.Rows.Count > 0 AndAlso RowCatalogo(NomeCampo).ToString.Length > CInt(dtArchivio.Rows(0)("CaratteriMax")) Then
-                                    RowCatalogo(NomeCampo) = RowCatalogo(NomeCampo).ToString.Substring(0, CInt(dtArchivio.Rows(0)("CaratteriMax")))
+                                RowArchivio(NomeCampo) = RowArchivio("@@@").ToString
+                                If dtDefinizione.Rows.Count > 0 AndAlso RowArchivio(NomeCampo).ToString.Length > CInt(dtDefinizione.Rows(0)("CaratteriMax")) Then
+                                    RowArchivio(NomeCampo) = RowArchivio(NomeCampo).ToString.Substring(0, CInt(dtDefinizione.Rows(0)("CaratteriMax")))
                                 End If
                             End If
                         Next
                     Case GestioneCatalogoStruttura.TipoCombo.Codice
                         Dt_Archivio.Columns.Add(NomeCampo, GetType(System.String))
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
                             ' Same conversion as text, but CaratteriMax is read from the first
-                            ' definition row with no row count check, so dtArchivio must hold at
+                            ' definition row with no row count check, so dtDefinizione must hold at
                             ' least one row here.
-                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowCatalogo("@@@") Is DBNull.Value Then
-                                RowCatalogo(NomeCampo) = String.Empty
+                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowArchivio("@@@") Is DBNull.Value Then
+                                RowArchivio(NomeCampo) = String.Empty
                             ElseIf Dt_Archivio.Columns("@@@").DataType Is GetType(System.DateTime) Then
-                                RowCatalogo(NomeCampo) = String.Empty
+                                RowArchivio(NomeCampo) = String.Empty
                             Else
-                                RowCatalogo(NomeCampo) = RowCatalogo("@@@").ToString
-                                If RowCatalogo(NomeCampo).ToString.Length > CInt(dtArchivio.Rows(0)("CaratteriMax")) Then
-                                    RowCatalogo(NomeCampo) = RowCatalogo(NomeCampo).ToString.Substring(0, CInt(dtArchivio.Rows(0)("CaratteriMax")))
+                                RowArchivio(NomeCampo) = RowArchivio("@@@").ToString
+                                If RowArchivio(NomeCampo).ToString.Length > CInt(dtDefinizione.Rows(0)("CaratteriMax")) Then
+                                    RowArchivio(NomeCampo) = RowArchivio(NomeCampo).ToString.Substring(0, CInt(dtDefinizione.Rows(0)("CaratteriMax")))
                                 End If
                             End If
                         Next
@@ -1597,30 +1597,30 @@ Public Class Configura
                         ' entry, compared trimmed and ignoring case, and the stored text takes the
                         ' list's spelling, so "  red" becomes "Red". Values with no match stay
                         ' DBNull; if several entries match, the last one wins.
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
-                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowCatalogo("@@@") Is DBNull.Value Then
-                                RowCatalogo(NomeCampo) = String.Empty
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
+                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowArchivio("@@@") Is DBNull.Value Then
+                                RowArchivio(NomeCampo) = String.Empty
                             Else
-                                For Each RowTemp As DataRow In dtArchivio.Rows
+                                For Each RowTemp As DataRow In dtDefinizione.Rows
                                     valoretemp = RowTemp("Valore").ToString
-                                    If RowCatalogo("@@@").ToString.Trim.ToUpper = valoretemp.Trim.ToUpper Then
-                                        RowCatalogo(NomeCampo) = valoretemp
+                                    If RowArchivio("@@@").ToString.Trim.ToUpper = valoretemp.Trim.ToUpper Then
+                                        RowArchivio(NomeCampo) = valoretemp
                                     End If
                                 Next
                             End If
                         Next
                     Case GestioneCatalogoStruttura.TipoNumero.Codice
                         Dt_Archivio.Columns.Add(NomeCampo, GetType(System.Double))
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
                             ' Nulls, Booleans and non-numeric text become 0. Other values are
                             ' rounded to DecimaliMax and then capped at ValoreMax: 12.3456 with
                             ' DecimaliMax 2 gives 12.35, and with ValoreMax 10 it is stored as 10.
-                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowCatalogo("@@@") Is DBNull.Value OrElse Not IsNumeric(RowCatalogo("@@@").ToString) Then
-                                RowCatalogo(NomeCampo) = 0
+                            If Dt_Archivio.Columns("@@@").DataType Is GetType(System.Boolean) OrElse RowArchivio("@@@") Is DBNull.Value OrElse Not IsNumeric(RowArchivio("@@@").ToString) Then
+                                RowArchivio(NomeCampo) = 0
                             Else
-                                RowCatalogo(NomeCampo) = Math.Round(System.Convert.ToDouble(RowCatalogo("@@@")), CInt(dtArchivio.Rows(0)("DecimaliMax")))
-                                If CDbl(RowCatalogo(NomeCampo)) > CDbl(dtArchivio.Rows(0)("ValoreMax")) Then
-                                    RowCatalogo(NomeCampo) = dtArchivio.Rows(0)("ValoreMax")
+                                RowArchivio(NomeCampo) = Math.Round(System.Convert.ToDouble(RowArchivio("@@@")), CInt(dtDefinizione.Rows(0)("DecimaliMax")))
+                                If CDbl(RowArchivio(NomeCampo)) > CDbl(dtDefinizione.Rows(0)("ValoreMax")) Then
+                                    RowArchivio(NomeCampo) = dtDefinizione.Rows(0)("ValoreMax")
                                 End If
                             End If
                         Next
@@ -1628,14 +1628,14 @@ Public Class Configura
                         Dt_Archivio.Columns.Add(NomeCampo, GetType(System.DateTime))
                         ' Old values are not carried over; every row becomes DBNull whatever it
                         ' held.
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
-                            RowCatalogo(NomeCampo) = DBNull.Value
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
+                            RowArchivio(NomeCampo) = DBNull.Value
                         Next
                     Case GestioneCatalogoStruttura.TipoCheck.Codice
                         Dt_Archivio.Columns.Add(NomeCampo, GetType(System.Boolean))
                         ' Every row becomes False; the old values are not converted.
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
-                            RowCatalogo(NomeCampo) = False
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
+                            RowArchivio(NomeCampo) = False
                         Next
                     Case GestioneCatalogoStruttura.TipoFile.Codice
                         ' An existing column is reused and every row is cleared to an empty
@@ -1645,13 +1645,13 @@ Public Class Configura
                         If Not Dt_Archivio.Columns.Contains(NomeCampo) Then
                             Dt_Archivio.Columns.Add(NomeCampo, GetType(System.String))
                         End If
-                        For Each RowCatalogo As DataRow In Dt_Archivio.Rows
-                            RowCatalogo(NomeCampo) = String.Empty
+                        For Each RowArchivio As DataRow In Dt_Archivio.Rows
+                            RowArchivio(NomeCampo) = String.Empty
                         Next
                         If ConfigurazioniSoftware.CurrentOptions.HasDifferentPathForEachItem AndAlso Not Dt_Archivio.Columns.Contains(NomeCampo & "_Path") Then
                             Dt_Archivio.Columns.Add(NomeCampo & "_Path", GetType(System.String))
-                            For Each RowCatalogo As DataRow In Dt_Archivio.Rows
-                                RowCatalogo(NomeCampo & "_Path") = String.Empty
+                            For Each RowArchivio As DataRow In Dt_Archivio.Rows
+                                RowArchivio(NomeCampo & "_Path") = String.Empty
                             Next
                         End If
                 End Select
