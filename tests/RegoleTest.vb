@@ -12,7 +12,7 @@ Public Class RegoleTest
 
    Private Const Nome As String = "Monete"
 
-   ' ---- 1. THE NAME RULES OF SALVA
+   ' ---- THE NAME RULES OF SALVA
 
    ''' <summary>After Old_Coins is saved, NUOVO and SALVA with a name: refused, or saved under its cleaned name.</summary>
    <Theory>
@@ -44,7 +44,7 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ' ---- 2. THE CONVERSION OF THE ITEM FILES (RidefinisciCampo), THROUGH SALVA OF A CHANGED STRUCTURE
+   ' ---- THE CONVERSION OF THE ITEM FILES (RidefinisciCampo), THROUGH SALVA OF A CHANGED STRUCTURE
 
    <Fact>
    Public Sub Testo_CaratteriMaxAbbassato_TagliaIValori()
@@ -168,7 +168,7 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ' ---- 3. UP, DOWN AND A -> Z
+   ' ---- UP, DOWN AND A -> Z
 
    <Fact>
    Public Sub GrigliaCampi_SuEGiu_ScambianoLOrdineMaNonOltreLeEstremita()
@@ -240,7 +240,7 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ' ---- 4. WHAT THE FIELD SETTINGS WRITE
+   ' ---- WHAT THE FIELD SETTINGS WRITE
 
    ''' <summary>Inputs set ("name=text", or a check box to tick) and what OK writes ("column=value").</summary>
    <Theory>
@@ -413,7 +413,7 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ' ---- 5. A TEMPLATE LAID OVER THE BASE
+   ' ---- A TEMPLATE LAID OVER THE BASE
 
    ''' <summary>The template's rows take their slots and order among the 30 of the base; its settings come with them.</summary>
    <Fact>
@@ -431,7 +431,7 @@ Public Class RegoleTest
       End Using
    End Sub
 
-   ' ---- 6. THE VALUE FILES REBUILT
+   ' ---- THE VALUE FILES REBUILT
 
    ''' <summary>A combo field cut to 3 characters: its value file is rebuilt from the cut values, distinct, sorted, without empties.</summary>
    <Fact>
